@@ -1,0 +1,37 @@
+Imports QuabeLix.Database
+Imports QuabeLix.Database.Library
+Imports QuabeLix.Utilities
+
+''' <summary>
+''' The description reflects the state at construction. Execute reads the current state and flips
+''' it, so undo is the same call.
+''' </summary>
+Public Class ToggleFavoriteRecipeEditCommand
+    Implements IRecipeEditCommand
+
+    Public Property Description As String _
+                    Implements IEditCommand.Description
+    Public Property RecipeID As Integer _
+                    Implements IRecipeEditCommand.RecipeID
+
+    Public Sub New(ByVal recipeID As Integer)
+        If Recipe.FavoriteIDs.Contains(recipeID) Then
+            Me.Description = "Remove Recipe from Favorites List"
+        Else
+            Me.Description = "Add Recipe to Favorites List"
+        End If
+        Me.RecipeID = recipeID
+    End Sub
+
+    Public Sub Execute() _
+               Implements IEditCommand.Execute
+        ' Example: not a favourite becomes a favourite; run again, it is removed.
+        Recipe.UpdateFavorite(Me.RecipeID, Not Recipe.FavoriteIDs.Contains(Me.RecipeID))
+    End Sub
+
+    Public Sub Unexecute() _
+               Implements IEditCommand.Unexecute
+        Execute()
+    End Sub
+
+End Class
