@@ -39,7 +39,7 @@ Public Class ImportFileDialog
         CookbookComboBox.Items.Clear()
         Dim cookbooks As List(Of String) = Recipe.CookbookRecipes.Keys.ToList()
         cookbooks.Sort()
-        For Each cookbook In cookbooks
+        For Each cookbook As String In cookbooks
             ' Cookbook names that are blank or only whitespace are left out.
             If cookbook.Trim.Length > 0 Then CookbookComboBox.Items.Add(cookbook)
         Next
