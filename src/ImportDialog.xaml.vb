@@ -131,7 +131,7 @@ Partial Public Class ImportDialog
                         ' inside the transaction, so they list everything this import added.
                         LibraryDatabase.RollbackTransaction()
                         Recipe.Cleanup(ImportedRecipeIDs)
-                        Tag.Cleanup(ImportedTagIDs)
+                        Database.Library.Tag.Cleanup(ImportedTagIDs)
                         Exit For
                     End If
 
@@ -184,8 +184,8 @@ Partial Public Class ImportDialog
                     For Each tagName In tagNames
                         ' Lookup keys are lowercase, so tag names match regardless of case. A
                         ' missing tag is created with its original casing.
-                        If Tag.Lookup.ContainsKey(tagName.ToLower()) Then
-                            allTagIDs.Add(Tag.Lookup(tagName.ToLower()))
+                        If Database.Library.Tag.Lookup.ContainsKey(tagName.ToLower()) Then
+                            allTagIDs.Add(Database.Library.Tag.Lookup(tagName.ToLower()))
                         Else
                             Dim newTag = New Tag(tagName)
                             newTag.Insert()
@@ -256,7 +256,7 @@ Partial Public Class ImportDialog
                         _bw.ReportProgress(0)
                         LibraryDatabase.RollbackTransaction()
                         Recipe.Cleanup(ImportedRecipeIDs)
-                        Tag.Cleanup(ImportedTagIDs)
+                        Database.Library.Tag.Cleanup(ImportedTagIDs)
                         Exit For
                     End If
 
@@ -302,8 +302,8 @@ Partial Public Class ImportDialog
                     ' Lookup (or write) tags
 
                     For Each tagName In tagNames
-                        If Tag.Lookup.ContainsKey(tagName.ToLower()) Then
-                            allTagIDs.Add(Tag.Lookup(tagName.ToLower()))
+                        If Database.Library.Tag.Lookup.ContainsKey(tagName.ToLower()) Then
+                            allTagIDs.Add(Database.Library.Tag.Lookup(tagName.ToLower()))
                         Else
                             Dim newTag = New Tag(tagName)
                             newTag.Insert()

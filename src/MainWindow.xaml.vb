@@ -55,6 +55,41 @@ Partial Public Class MainWindow
         ' Not implemented yet.
     End Sub
 
+    ''' <summary>
+    ''' Start-up: builds the display ticket from the settings, restores the saved layout, fills the
+    ''' panels and shows the first recipe.
+    ''' </summary>
+    Private Sub MainWindow_Loaded()
+        Me.Title = My.Application.ApplicationName
+        _displayTicket = New DisplayTicket With {
+            .Style = QuabeLix.Database.Settings.Style.Styles(UserSetting.UserSettings("SelectedStyleID").IntegerValue).Copy,
+            .ColorScheme = ColorScheme.ColorSchemes(UserSetting.UserSettings("SelectedColorSchemeID").IntegerValue).Copy,
+            .UnitDisplay = CType(UserSetting.UserSettings("SelectedUnitDisplay").IntegerValue, UnitDisplay),
+            .ShowIngredientsHeading = UserSetting.UserSettings("ShowIngredientsHeading").BooleanValue,
+            .ShowDirectionsHeading = UserSetting.UserSettings("ShowDirectionsHeading").BooleanValue,
+            .ShowVariationsHeading = UserSetting.UserSettings("ShowVariationsHeading").BooleanValue,
+            .ShowNotesHeading = UserSetting.UserSettings("ShowNotesHeading").BooleanValue,
+            .DescriptionItalic = UserSetting.UserSettings("DescriptionItalic").BooleanValue,
+            .HighlightIngredients = UserSetting.UserSettings("HighlightIngredients").BooleanValue,
+            .IngredientsBold = UserSetting.UserSettings("IngredientsBold").BooleanValue,
+            .ShowDescription = True, .ShowVariations = True, .ShowNotes = True, .ShowPhoto = True, .ShowInformationColumn = True}
+
+        Me.Left = UserSetting.UserSettings("MainWindowLeft").DoubleValue
+        Me.Top = UserSetting.UserSettings("MainWindowTop").DoubleValue
+        Me.Width = UserSetting.UserSettings("MainWindowWidth").DoubleValue
+        Me.Height = UserSetting.UserSettings("MainWindowHeight").DoubleValue
+        If UserSetting.UserSettings("MainWindowIsMaximized").BooleanValue Then Me.WindowState = Windows.WindowState.Maximized
+        ' The planner border starts collapsed, and checking the menu item shows it.
+        Me.Menu_View_MealPlanner.IsChecked = UserSetting.UserSettings("ViewWeeklyPlanner").BooleanValue
+        If UserSetting.UserSettings("RecipeView").TextValue = "scroll" Then MyRecipeDisplayPanel.ScrollView_Click() Else MyRecipeDisplayPanel.PageView_Click()
+
+        MyRecipeSelector.Initialize()
+        MyMealPlannerPanel.Initialize()
+        MyRecipeDisplayPanel.Initialize(Me)
+        Me._isLoaded = True
+        MyRecipeSelector.TrySelectFirst()
+    End Sub
+
     Private Sub MainWindow_Closing(ByVal sender As System.Object, ByVal e As System.ComponentModel.CancelEventArgs)
         ' Closing while the print view is shown only leaves the print view. The window stays
         ' open and no bounds are saved.
@@ -156,7 +191,7 @@ Partial Public Class MainWindow
 
                     Dim newTags = New List(Of Library.Tag)
                     For Each tagID In dialog.ImportedTagIDs
-                        Dim importedTag = Tag.Tags(tagID)
+                        Dim importedTag = Library.Tag.Tags(tagID)
                         newTags.Add(importedTag)
                     Next
                     ' The tag command is always added, even when the import brought no new
@@ -202,6 +237,14 @@ Partial Public Class MainWindow
         Else
             redoMenuItem.Header = "Redo"
         End If
+    End Sub
+
+    Private Sub Menu_Edit_Undo_Click()
+        If My.Application.GlobalUndoProvider.CanUndo Then My.Application.GlobalUndoProvider.Undo()
+    End Sub
+
+    Private Sub Menu_Edit_Redo_Click()
+        If My.Application.GlobalUndoProvider.CanRedo Then My.Application.GlobalUndoProvider.Redo()
     End Sub
 
     Private Sub Menu_View_PageView_Click()

@@ -58,6 +58,16 @@ Partial Public Class RecipePrintPanel
             .HighlightIngredients = dt.HighlightIngredients
             .IngredientsBold = dt.IngredientsBold
         End With
+        ' The printers are listed on the first print. Selecting the default one loads its paper
+        ' sizes and orientations.
+        If PrintQueueComboBox.Items.Count = 0 Then
+            Dim defaultQueueName = LocalPrintServer.GetDefaultPrintQueue().FullName
+            For Each queue In New LocalPrintServer().GetPrintQueues(New EnumeratedPrintQueueTypes() {EnumeratedPrintQueueTypes.Local, EnumeratedPrintQueueTypes.Connections})
+                Dim newItem As New ComboBoxItem With {.Content = queue.FullName, .Tag = queue}
+                PrintQueueComboBox.Items.Add(newItem)
+                If queue.FullName = defaultQueueName Then newItem.IsSelected = True
+            Next
+        End If
         InitializeStyleComboBox()
         InitializeColorSchemeComboBox()
     End Sub

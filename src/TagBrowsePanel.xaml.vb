@@ -59,7 +59,7 @@ Public Class TagBrowsePanel
     Public Sub ShowTags()
         _tagID = Me.TagID
         Dim iTagListItems As New List(Of TagListItem)
-        For Each tg As Tag In Tag.Tags.Values
+        For Each tg As Tag In Database.Library.Tag.Tags.Values
             Dim t As New TagListItem
             With t
                 .TagID = tg.TagID

@@ -86,7 +86,7 @@ Public Class FilterPanel
                     Dim flis As New List(Of FilterListItem)
                     For Each kvp In Recipe.TagRecipes
                         Dim filter = New TagFilter(kvp.Key)
-                        flis.Add(New FilterListItem(FilterListItem.FilterListItemType.Tag, Tag.Tags(kvp.Key).Name, False, recipeIDs.Overlaps(kvp.Value), True, kvp.Key, filter))
+                        flis.Add(New FilterListItem(FilterListItem.FilterListItemType.Tag, Database.Library.Tag.Tags(kvp.Key).Name, False, recipeIDs.Overlaps(kvp.Value), True, kvp.Key, filter))
                     Next
                     Me.AddRangeAndSortAlphabetical(flis)
                 Case FilterListItem.FilterListItemType.Tag
