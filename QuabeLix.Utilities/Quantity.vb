@@ -40,7 +40,7 @@ Public NotInheritable Class Quantity
         {"pt", "4"}, {"pts", "4"},
         {"qt", "5"}, {"qts", "5"},
         {"gal", "6"}, {"gals", "6"}, {"ga", "6"},
-        {"fl oz", "7"}, {"floz", "7"}, {"fl", "7"}, {"fluid ounces", "7"},
+        {"fl oz", "7"}, {"floz", "7"}, {"fl", "7"},
         {"oz", "8"}, {"ozs", "8"},
         {"lb", "9"}, {"lbs", "9"},
         {"g", "10"}, {"gr", "10"}, {"gm", "10"}, {"gms", "10"}, {"gramme", "10"}, {"grammes", "10"},
