@@ -30,6 +30,15 @@ Partial Public Class Application
 
     Public ApplicationName As String = "QuabeLix Cookbook"
     Public Version As String = "1.1.1"
+    ''' <summary>
+    ''' The user-agent header of the update download: the application name and version, as
+    ''' "QuabeLix Cookbook/1.1.1".
+    ''' </summary>
+    Public ReadOnly Property UserAgentString As String
+        Get
+            Return ApplicationName & "/" & Version
+        End Get
+    End Property
     Public ReadOnly Property LibraryFolderPath As String
         Get
             Return _libraryFolderPath
