@@ -1,4 +1,3 @@
-Imports System.IO
 Imports QuabeLix.Database.Library
 Imports QuabeLix.Database.Library.Import
 

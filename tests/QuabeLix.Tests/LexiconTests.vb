@@ -1,4 +1,3 @@
-Imports System.IO
 Imports QuabeLix.Database
 Imports QuabeLix.Database.Lexicon
 

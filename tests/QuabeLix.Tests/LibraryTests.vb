@@ -1,5 +1,3 @@
-Imports System.Data.SQLite
-Imports System.IO
 Imports QuabeLix.Database
 Imports QuabeLix.Database.Library
 

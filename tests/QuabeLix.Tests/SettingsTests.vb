@@ -1,4 +1,3 @@
-Imports System.IO
 Imports QuabeLix.Database.Settings
 
 Public Class SettingsTests

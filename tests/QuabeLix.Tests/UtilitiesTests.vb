@@ -1,6 +1,3 @@
-Imports System.Collections.Specialized
-Imports System.ComponentModel
-
 Public Class UtilitiesTests
 
     Private Shared Function Logged(name As String, log As List(Of String)) As EditCommand

@@ -1,6 +1,3 @@
-Imports System.Text
-Imports System.Text.RegularExpressions
-
 Namespace Library.Import
 
     ''' <summary>

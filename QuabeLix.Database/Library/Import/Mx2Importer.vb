@@ -1,8 +1,3 @@
-Imports System.Text
-Imports System.Text.RegularExpressions
-Imports System.Xml
-Imports System.Xml.Linq
-
 Namespace Library.Import
 
     ''' <summary>
