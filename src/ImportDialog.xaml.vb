@@ -373,6 +373,10 @@ Partial Public Class ImportDialog
         If e.Cancelled Then
             MessageBox.Show("Import cancelled.", "QuabeLix Cookbook")
         ElseIf e.Error IsNot Nothing Then
+            ' A failed import leaves its transaction open: it is undone as a cancelled one is.
+            LibraryDatabase.RollbackTransaction()
+            Recipe.Cleanup(ImportedRecipeIDs)
+            Database.Library.Tag.Cleanup(ImportedTagIDs)
             ErrorBox.ShowErrorBox(Me, "Error importing recipes", e.Error.Message)
         Else
             ' The result is set before closing so the Closing handler sees True and does not
