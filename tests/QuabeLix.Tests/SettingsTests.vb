@@ -41,6 +41,23 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub NewSettingsDatabaseHoldsTheCustomNamesOfEveryUnit()
+        Dim folder = OpenNewSettings()
+        Try
+            ' The keys that Display Options and the Custom unit display build, first holding the
+            ' built-in names.
+            For unit = 1 To 56
+                Dim singular = Quantity.UnitStringSingular(unit)
+                Assert.Equal(singular, UserSetting.UserSettings("UnitDisplay " & singular).TextValue)
+                Assert.Equal(Quantity.UnitStringPlural(unit), UserSetting.UserSettings("UnitDisplayPlural " & singular).TextValue)
+            Next
+        Finally
+            Common.Close()
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub InsertedAndUpdatedSettingsSurviveAReload()
         Dim folder = OpenNewSettings()
         Try
