@@ -186,7 +186,7 @@ Partial Public Class RecipePrintPanel
                         ' An option without a "name" attribute throws here and is skipped. Reverse
                         ' orientations are not listed.
                         Try
-                            Select Case item.Attributes.Item("name").Value
+                            Select Case item.Attributes.ItemOf("name").Value
                                 Case "psk:Landscape"
                                     Dim newItem As New ComboBoxItem
                                     newItem.Content = "Landscape Orientation"
@@ -227,9 +227,9 @@ Partial Public Class RecipePrintPanel
                         ' A size with a missing attribute or a non-numeric width or height throws
                         ' and is left out of the list.
                         Try
-                            mediaSize.Name = itemNode.Attributes.Item("name").Value
+                            mediaSize.Name = itemNode.Attributes.ItemOf("name").Value
                             For Each infoNode As XmlNode In itemNode.ChildNodes
-                                Dim infoProperyName As String = infoNode.Attributes.Item("name").Value
+                                Dim infoProperyName As String = infoNode.Attributes.ItemOf("name").Value
                                 Select Case infoProperyName
                                     Case "psk:DisplayName"
                                         mediaSize.DisplayName = infoNode.FirstChild.FirstChild.Value
@@ -463,9 +463,9 @@ Partial Public Class RecipePrintPanel
                 itemNodeList = xmlDocument.SelectNodes("//psf:Feature[@name='psk:PageMediaSize']/psf:Option", nsmgr)
 
                 For Each itemNode As XmlNode In itemNodeList
-                    itemNode.Attributes.Item("name").Value = size.Name
+                    itemNode.Attributes.ItemOf("name").Value = size.Name
                     For Each infoNode As XmlNode In itemNode.ChildNodes
-                        Dim infoProperyName As String = infoNode.Attributes.Item("name").Value
+                        Dim infoProperyName As String = infoNode.Attributes.ItemOf("name").Value
                         Select Case infoProperyName
                             Case "psk:MediaSizeWidth"
                                 infoNode.FirstChild.FirstChild.Value = size.Width.ToString()
