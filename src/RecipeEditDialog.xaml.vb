@@ -1081,6 +1081,7 @@ Public Class RecipeEditDialog
 #Region " Buttons "
 
     Private Sub OKButton_Click()
+        UpdateAreUnsavedChanges()
         If AreUnsavedChanges Then
             SaveChanges()
             _madeChanges = True
@@ -1212,6 +1213,10 @@ Public Class RecipeEditDialog
         Next
 
         _photosToDelete.Clear()
+        _lastSavedCategoryIDs.Clear()
+        _lastSavedCategoryIDs.UnionWith(_currentCategoryIDs)
+        _lastSavedTagIDs.Clear()
+        _lastSavedTagIDs.UnionWith(_currentTagIDs)
 
         ' The list is refreshed so a newly typed cookbook name appears in it.
         RefreshCookbookComboBox()
@@ -1229,8 +1234,7 @@ Public Class RecipeEditDialog
 
     Private Sub UpdateFields()
         ' Copy text box values to the recipe
-        If NameTextBox.Text.Trim <> "" Then _recipe.Name = NameTextBox.Text
-        _recipe.Name = NameTextBox.Text.Trim
+        If NameTextBox.Text.Trim <> "" Then _recipe.Name = NameTextBox.Text.Trim
         _recipe.Description = DescriptionTextBox.Text
         _recipe.Ingredients = IngredientsTextBox.Text
         _recipe.Directions = DirectionsTextBox.Text
