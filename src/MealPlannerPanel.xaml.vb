@@ -189,7 +189,7 @@ Partial Public Class MealPlannerPanel
 	End Sub
 
 	''' <summary>
-	''' Used by undo to restore an entry. The row is always inserted again, but it is shown only
+	''' Used by undo to restore an entry. The entry gets its own row back, but it is shown only
 	''' when its date falls in the displayed week.
 	''' </summary>
 	Private Sub AddCalendarRecipe(cr As CalendarRecipe)

@@ -17,14 +17,31 @@ Namespace Library
         Public Property SortOrder As Integer
 
         ''' <summary>
-        ''' Always adds a new row and takes its new ID, also for an entry that had one: the old row
-        ''' may still exist, soft-deleted.
+        ''' Adds a new row and takes its new ID. An entry that has an ID gets its own row back
+        ''' (soft-deleted until CommitDeletes), so its ID never changes.
         ''' </summary>
         Public Sub Insert()
+            If Me.CalendarRecipeID > 0 Then
+                Undelete(Me.CalendarRecipeID)
+                Return
+            End If
             Execute("INSERT INTO CalendarRecipe (RecipeID, CalendarDate, SortOrder, Deleted) VALUES (@p0, @p1, @p2, 'False')",
                     Me.RecipeID, Me.CalendarDate, Me.SortOrder)
             Me.CalendarRecipeID = LastInsertID()
         End Sub
+
+        ''' <summary>
+        ''' Entries with the same ID are equal, so an entry held by undo is found in day lists that
+        ''' FindByDateRange rebuilt.
+        ''' </summary>
+        Public Overrides Function Equals(ByVal obj As Object) As Boolean
+            Dim other = TryCast(obj, CalendarRecipe)
+            Return other IsNot Nothing AndAlso other.CalendarRecipeID = Me.CalendarRecipeID
+        End Function
+
+        Public Overrides Function GetHashCode() As Integer
+            Return Me.CalendarRecipeID.GetHashCode()
+        End Function
 
         Public Shared Sub Delete(ByVal calendarRecipeID As Integer)
             Execute("UPDATE CalendarRecipe SET Deleted = 'True' WHERE CalendarRecipeID = @p0", calendarRecipeID)

@@ -412,8 +412,9 @@ Namespace Library
         Public Shared Function FindRecipeIDsByFullTextSearch(ByVal field As String, ByVal value As String) As HashSet(Of Integer)
             If Not FullTextFields.Contains(field) Then Throw New ArgumentException("Unknown full-text field: " & field, "field")
             ' Each word is quoted, so the user's text can form no full-text operator or column name.
-            Dim words = value.Split(New Char() {" "c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
-            Dim query = String.Join(" ", words.Select(Function(w) """" & w.Replace("""", """""") & """"))
+            ' FTS4 has no escape for a quote, so a quote separates words as a space does.
+            Dim words = value.Split(New Char() {" "c, """"c, ControlChars.Tab, ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries)
+            Dim query = String.Join(" ", words.Select(Function(w) """" & w & """"))
             If query.Length = 0 Then Return New HashSet(Of Integer)
             Return FindRecipeIDs("SELECT docid FROM RecipeFullText WHERE " & field & " MATCH @p0", query)
         End Function

@@ -50,6 +50,20 @@ Public Class LibraryTests
         Return t.TagID
     End Function
 
+    ''' <summary>
+    ''' MealPlannerPanel's RevertRemoveCalendarRecipe and RevertAddCalendarRecipe, as the data calls
+    ''' they make.
+    ''' </summary>
+    Private Shared Function ReAddEntry(ByVal o As Object) As Object
+        DirectCast(o, CalendarRecipe).Insert()
+        Return o
+    End Function
+
+    Private Shared Function RemoveEntry(ByVal o As Object) As Object
+        CalendarRecipe.Delete(DirectCast(o, CalendarRecipe).CalendarRecipeID)
+        Return o
+    End Function
+
     Private Shared Function IDs(ParamArray values() As Integer) As HashSet(Of Integer)
         Return New HashSet(Of Integer)(values)
     End Function
@@ -368,7 +382,8 @@ Public Class LibraryTests
         Assert.Equal(IDs(b, c), Recipe.FindRecipeIDsByFullTextSearch("RecipeFullText", "garlic"))
         Assert.Equal(IDs(c), Recipe.FindRecipeIDsByFullTextSearch("RecipeFullText", "roast garlic"))
         ' Raw user text: quotes, colons and operator words are searched as plain words.
-        Assert.Empty(Recipe.FindRecipeIDsByFullTextSearch("RecipeFullText", "foo: ""bar"" OR NEAR"))
+        Assert.Equal(IDs(c), Recipe.FindRecipeIDsByFullTextSearch("RecipeFullText", """garlic"" roast"))
+        Assert.Empty(Recipe.FindRecipeIDsByFullTextSearch("RecipeFullText", "chicken: OR NEAR"))
         Assert.Throws(Of ArgumentException)(Function() Recipe.FindRecipeIDsByFullTextSearch("Name; DROP TABLE Recipe", "x"))
 
         Assert.Equal(IDs(a), Recipe.FindRecipeIDsWhere("Servings", ">=", 5))
@@ -395,53 +410,77 @@ Public Class LibraryTests
 
     ''' <summary>
     ''' MealPlannerPanel: entries added and removed with their undo commands; an undone removal
-    ''' inserts the entry again under a new ID, and FindByDateRange still orders it by SortOrder.
+    ''' gets the entry's own row back under its ID, and FindByDateRange orders it by SortOrder.
     ''' </summary>
     <Fact>
     Public Sub MealPlannerEntriesByDateRangeDeleteAndUndo()
         Dim id = AddRecipe(New Recipe With {.Name = "Pasta"})
         Dim other = AddRecipe(New Recipe With {.Name = "Salad"})
-        Dim readd As Func(Of Object, Object) = Function(o)
-                                                   DirectCast(o, CalendarRecipe).Insert()
-                                                   Return o
-                                               End Function
-        Dim remove As Func(Of Object, Object) = Function(o)
-                                                    CalendarRecipe.Delete(DirectCast(o, CalendarRecipe).CalendarRecipeID)
-                                                    Return o
-                                                End Function
         Dim entries As New List(Of CalendarRecipe)
         For Each entry In {Tuple.Create(id, "2024/05/06", 1), Tuple.Create(other, "2024/05/06", 2),
                            Tuple.Create(id, "2024/05/12", 1), Tuple.Create(id, "2024/05/13", 1)}
             Dim cr As New CalendarRecipe With {.RecipeID = entry.Item1, .CalendarDate = entry.Item2, .SortOrder = entry.Item3}
             cr.Insert()
-            _undo.AddEditCommand(New EditCommand(cr, "Add Recipe to Calendar", readd, remove))
+            _undo.AddEditCommand(New EditCommand(cr, "Add Recipe to Calendar", AddressOf ReAddEntry, AddressOf RemoveEntry))
             entries.Add(cr)
         Next
 
         Dim first = entries(0)
+        Dim firstID = first.CalendarRecipeID
         CalendarRecipe.Delete(first.CalendarRecipeID)
-        _undo.AddEditCommand(New EditCommand(first, "Remove Recipe from Calendar", remove, readd))
+        _undo.AddEditCommand(New EditCommand(first, "Remove Recipe from Calendar", AddressOf RemoveEntry, AddressOf ReAddEntry))
         Dim week = CalendarRecipe.FindByDateRange("2024/05/06", "2024/05/12")
         Assert.Equal({"2024/05/06", "2024/05/12"}, week.Keys.OrderBy(Function(k) k))
         Assert.Equal({other}, week("2024/05/06").Select(Function(e) e.RecipeID))
 
         _undo.Undo()
-        Assert.True(first.CalendarRecipeID > entries(3).CalendarRecipeID)
+        Assert.Equal(firstID, first.CalendarRecipeID)
         week = CalendarRecipe.FindByDateRange("2024/05/06", "2024/05/12")
         Assert.Equal({id, other}, week("2024/05/06").Select(Function(e) e.RecipeID))
         Assert.Equal({first.CalendarRecipeID, entries(1).CalendarRecipeID}, week("2024/05/06").Select(Function(e) e.CalendarRecipeID))
         Assert.Equal("2024/05/12", week("2024/05/12").Single().CalendarDate)
         ' The day lists are the panel's to change.
         week("2024/05/12").Add(first)
-        Assert.Equal({entries(2).CalendarRecipeID, entries(3).CalendarRecipeID, first.CalendarRecipeID}, CalendarRecipe.FindByRecipeID(id))
+        Assert.Equal({firstID, entries(2).CalendarRecipeID, entries(3).CalendarRecipeID}, CalendarRecipe.FindByRecipeID(id))
 
         ' Undoing the last two adds deletes them; an undelete brings one back under its ID.
         _undo.Undo()
         _undo.Undo()
-        Assert.Equal({first.CalendarRecipeID}, CalendarRecipe.FindByRecipeID(id))
+        Assert.Equal({firstID}, CalendarRecipe.FindByRecipeID(id))
         CalendarRecipe.Undelete(entries(3).CalendarRecipeID)
-        Assert.Equal({entries(3).CalendarRecipeID, first.CalendarRecipeID}, CalendarRecipe.FindByRecipeID(id))
+        Assert.Equal({firstID, entries(3).CalendarRecipeID}, CalendarRecipe.FindByRecipeID(id))
         Assert.Equal({"2024/05/06"}, CalendarRecipe.FindByDateRange("2024/05/06", "2024/05/12").Keys)
+    End Sub
+
+    ''' <summary>
+    ''' A recipe added to the planner and then deleted, with undo and redo of both: the entry keeps
+    ''' its ID, the redone delete leaves no live entry, and a week reloaded by FindByDateRange
+    ''' still finds the entry that undo holds.
+    ''' </summary>
+    <Fact>
+    Public Sub MealPlannerEntryOfADeletedRecipeKeepsItsIDThroughUndoAndRedo()
+        Dim id = AddRecipe(New Recipe With {.Name = "Pasta"})
+        Dim cr As New CalendarRecipe With {.RecipeID = id, .CalendarDate = "2024/05/06", .SortOrder = 1}
+        cr.Insert()
+        Dim entryID = cr.CalendarRecipeID
+        _undo.AddEditCommand(New EditCommand(cr, "Add Recipe to Calendar", AddressOf ReAddEntry, AddressOf RemoveEntry))
+        Assert.True(CalendarRecipe.FindByDateRange("2024/05/06", "2024/05/12")("2024/05/06").Remove(cr))
+
+        ' MainWindow's delete of the recipe.
+        Dim commands As New List(Of IRecipeEditCommand) From {
+            New DeleteCalendarRecipesEditCommand(id, CalendarRecipe.FindByRecipeID(id)), New DeleteRecipeEditCommand(id)}
+        Dim transCommand As New TransactionalRecipeEditCommand(Common.LibraryDatabase, New MultiRecipeEditCommand(commands, "Delete Pasta"))
+        transCommand.Execute()
+        _undo.AddEditCommand(transCommand)
+
+        _undo.Undo()
+        _undo.Undo()
+        _undo.Redo()
+        Assert.Equal({entryID}, CalendarRecipe.FindByRecipeID(id))
+        _undo.Redo()
+        Assert.Equal(entryID, cr.CalendarRecipeID)
+        Assert.Empty(CalendarRecipe.FindByRecipeID(id))
+        Assert.Empty(CalendarRecipe.FindByDateRange("2024/05/06", "2024/05/12"))
     End Sub
 
     ''' <summary>
