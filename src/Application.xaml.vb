@@ -167,6 +167,8 @@ Partial Public Class Application
         Dim splash As SplashScreen = New SplashScreen(New Initializer())
         ' Blocks until initialization finishes.
         splash.ShowDialog()
+        ' A loading error has shut the application down, so no main window is made.
+        If Dispatcher.HasShutdownStarted Then Exit Sub
 
         _isInitialized = True
 

@@ -217,6 +217,8 @@ Public Class ColorSchemePanel
         newCS.Insert()
 
         _displayTicket.ColorScheme = newCS.Copy()
+        ' The box shows the new name, so the selection change below finds nothing to save.
+        ColorSchemeNameTextBox.Text = newCS.Name
 
         Dim newLBI As New ListBoxItem()
 
@@ -521,9 +523,9 @@ Public Class ColorSchemePanel
 
     Private Sub ColorSchemeNameTextBox_LostKeyboardFocus(sender As System.Object, e As System.Windows.Input.KeyboardFocusChangedEventArgs)
 
-        ' An empty box falls back to the current name. An unchanged name, after trimming, only
-        ' rewrites the box with the stored spelling.
-        If ColorSchemeNameTextBox.Text = "" Then
+        ' An empty or blank box falls back to the current name. An unchanged name, after
+        ' trimming, only rewrites the box with the stored spelling.
+        If ColorSchemeNameTextBox.Text.Trim() = "" Then
             ColorSchemeNameTextBox.Text = _displayTicket.ColorScheme.Name
         ElseIf _displayTicket.ColorScheme.Name = ColorSchemeNameTextBox.Text.Trim() Then
             ColorSchemeNameTextBox.Text = _displayTicket.ColorScheme.Name

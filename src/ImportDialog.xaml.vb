@@ -403,14 +403,21 @@ Partial Public Class ImportDialog
     ''' <summary>
     ''' Closing event
     ''' </summary>
-    Private Sub ImportDialog_Closing()
-        ' Any close without a result, from the button or the title bar, counts as False.
+    Private Sub ImportDialog_Closing(ByVal sender As Object, ByVal e As CancelEventArgs)
+        ' While the worker runs, a close from the button or the title bar only requests
+        ' cancellation; the window stays open until RunWorkerCompleted closes it. A cancel
+        ' requested during the commit is not checked again, so the import still succeeds.
+        If _bw.IsBusy Then
+            e.Cancel = True
+            _bw.CancelAsync()
+            Exit Sub
+        End If
+        ' Any close without a result counts as False.
         If Not DialogResult.HasValue Then
             DialogResult = False
         End If
         If Not DialogResult.Value Then
-            ' Only a non-successful close requests cancellation. The worker stops at its next
-            ' check between recipes.
+            ' Only a non-successful close requests cancellation; the worker has stopped by now.
             _bw.CancelAsync()
         End If
     End Sub

@@ -381,6 +381,9 @@ Public Class Initializer
     End Sub
 
     Private Sub RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs)
+        ' A loading error is thrown again on the UI thread, where the application's handler shows
+        ' it and shuts down; startup is not reported as completed.
+        If e.Error IsNot Nothing Then System.Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(e.Error).Throw()
         RaiseEvent Completed()
     End Sub
 

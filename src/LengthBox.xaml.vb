@@ -25,6 +25,8 @@ Public Class LengthBox
         Set(value As Double)
             ' Shows inches with at most two decimals, so 100 units becomes "1.04".
             uxTextBox.Text = Format(value / 96, "0.##")
+            ' The value shown becomes the last good value, which LostFocus compares against.
+            _previousValue = Me.Value
         End Set
     End Property
 

@@ -90,11 +90,12 @@ Partial Public Class RecipeDisplayPanel
         _recipe = r
         _displayTicket = dt
 
-        ' A Nothing recipe only clears both viewers; the checked state of the try soon, prepared
-        ' and favourite items is left as it was.
+        ' A Nothing recipe only clears both viewers and ends the load; the checked state of the
+        ' try soon, prepared and favourite items is left as it was.
         If _recipe Is Nothing Then
             ' Do not process if the recipe passed is empty
             ViewNoRecipe()
+            _isLoading = False
             Exit Sub
         End If
 
@@ -125,7 +126,7 @@ Partial Public Class RecipeDisplayPanel
         ' Get a flow document for the recipe display
         Dim fdRecipe As FlowDocument = rd.GetFlowDocument
 
-        fdRecipe.Background = _displayTicket.ColorScheme.BackgroundColor.GetBrush
+        fdRecipe.Background = c.BackgroundColor.GetBrush
         fdRecipe.Cursor = Cursors.Arrow
 
         ' The new document goes to whichever viewer is visible, so the current view mode is kept

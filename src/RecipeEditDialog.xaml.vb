@@ -759,7 +759,7 @@ Public Class RecipeEditDialog
         ' The file is opened twice, first to read the full size and then to decode only the
         ' scaled size. OnLoad makes each decode finish before its stream is closed, so the
         ' file is not kept open afterwards.
-        Using fs = New FileStream(filename, FileMode.Open)
+        Using fs = New FileStream(filename, FileMode.Open, FileAccess.Read)
             ' Determine original bitmap size
             Try
                 bi.BeginInit()
@@ -784,7 +784,7 @@ Public Class RecipeEditDialog
 
         ' Create scaled image
         bi = New BitmapImage
-        Using fs2 = New FileStream(filename, FileMode.Open)
+        Using fs2 = New FileStream(filename, FileMode.Open, FileAccess.Read)
             Try
                 bi.BeginInit()
                 bi.DecodePixelWidth = scaledWidth

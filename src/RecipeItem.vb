@@ -149,7 +149,7 @@ Public Class RecipeItem
             Try
                 ' OnLoad is required here because the stream is closed when the Using block ends.
                 ' The image must already be fully decoded by then.
-                Using fStream As New FileStream(PhotoPath, System.IO.FileMode.Open)
+                Using fStream As New FileStream(PhotoPath, System.IO.FileMode.Open, System.IO.FileAccess.Read)
                     Dim bi As New BitmapImage()
                     'Initialize the image with the Uri to the thumbnail image
                     bi.BeginInit()

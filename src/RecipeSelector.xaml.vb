@@ -120,7 +120,7 @@ Public Class RecipeSelector
     End Sub
     Sub TrySelectFirst()
 
-        If _recipeItems.Count > 0 Then
+        If MyListBox.Items.Count > 0 Then
             SelectedIndex = 0
         End If
 

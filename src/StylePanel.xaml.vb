@@ -231,6 +231,8 @@ Partial Public Class StylePanel
 		newStyle.Name = newStyleName
 		newStyle.Insert()
 		_displayTicket.Style = newStyle.Copy()
+		' The box shows the new name, so the selection change below finds nothing to save.
+		StyleNameTextBox.Text = newStyle.Name
 		Dim newListBoxItem As New ListBoxItem()
 		newListBoxItem.Content = newStyle.Name
 		newListBoxItem.Tag = newStyle
@@ -345,9 +347,9 @@ Partial Public Class StylePanel
 	End Sub
 
 	Private Sub StyleNameTextBox_LostKeyboardFocus(ByVal sender As System.Object, ByVal e As System.Windows.Input.KeyboardFocusChangedEventArgs)
-		' An empty box restores the current name, as does a name that differs only by outer
-		' spaces.
-		If StyleNameTextBox.Text = "" Then
+		' An empty or blank box restores the current name, as does a name that differs only by
+		' outer spaces.
+		If StyleNameTextBox.Text.Trim() = "" Then
 			StyleNameTextBox.Text = _displayTicket.Style.Name
 		ElseIf _displayTicket.Style.Name = StyleNameTextBox.Text.Trim() Then
 			StyleNameTextBox.Text = _displayTicket.Style.Name
