@@ -416,10 +416,6 @@ Partial Public Class ImportDialog
         If Not DialogResult.HasValue Then
             DialogResult = False
         End If
-        If Not DialogResult.Value Then
-            ' Only a non-successful close requests cancellation; the worker has stopped by now.
-            _bw.CancelAsync()
-        End If
     End Sub
 
 End Class
