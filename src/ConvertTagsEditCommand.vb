@@ -19,8 +19,8 @@ Public Class ConvertTagsEditCommand
             Dim tags = Recipe.RecipeTags(recipeID)
             For Each kvp In categoryTags
                 Dim categoryID = kvp.Key
-                Dim categoryCategoryTags = kvp.Value
-                If tags.Overlaps(categoryCategoryTags) Then categories.Add(categoryID)
+                Dim mappedTagIDs = kvp.Value
+                If tags.Overlaps(mappedTagIDs) Then categories.Add(categoryID)
             Next
             'Remove existing categories.
             categories.ExceptWith(Recipe.RecipeCategories(recipeID))

@@ -229,8 +229,8 @@ Partial Public Class RecipePrintPanel
                         Try
                             mediaSize.Name = itemNode.Attributes.ItemOf("name").Value
                             For Each infoNode As XmlNode In itemNode.ChildNodes
-                                Dim infoProperyName As String = infoNode.Attributes.ItemOf("name").Value
-                                Select Case infoProperyName
+                                Dim infoPropertyName As String = infoNode.Attributes.ItemOf("name").Value
+                                Select Case infoPropertyName
                                     Case "psk:DisplayName"
                                         mediaSize.DisplayName = infoNode.FirstChild.FirstChild.Value
                                     Case "psk:MediaSizeWidth"
@@ -465,8 +465,8 @@ Partial Public Class RecipePrintPanel
                 For Each itemNode As XmlNode In itemNodeList
                     itemNode.Attributes.ItemOf("name").Value = size.Name
                     For Each infoNode As XmlNode In itemNode.ChildNodes
-                        Dim infoProperyName As String = infoNode.Attributes.ItemOf("name").Value
-                        Select Case infoProperyName
+                        Dim infoPropertyName As String = infoNode.Attributes.ItemOf("name").Value
+                        Select Case infoPropertyName
                             Case "psk:MediaSizeWidth"
                                 infoNode.FirstChild.FirstChild.Value = size.Width.ToString()
                             Case "psk:MediaSizeHeight"

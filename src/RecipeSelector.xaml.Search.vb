@@ -52,7 +52,7 @@ Partial Public Class RecipeSelector
         SearchCloseButton_Click()
 
         ' add the text to the filter text box
-        AddFilterTextbox.Text = sf
+        AddFilterTextBox.Text = sf
 
         ' A trailing ": " marks a field prefix awaiting a value. The caret goes to the end so
         ' the user can type it.
@@ -64,7 +64,7 @@ Partial Public Class RecipeSelector
 
             ' add text immediately
             AddFilterButton_Click()
-            AddFilterTextbox.Focus()
+            AddFilterTextBox.Focus()
 
         End If
 
@@ -85,10 +85,10 @@ Partial Public Class RecipeSelector
         End If
     End Sub
     Private Sub AddFilterButton_Click()
-        Dim filter = GetFilterFromString(AddFilterTextbox.Text)
+        Dim filter = GetFilterFromString(AddFilterTextBox.Text)
         'clear the text
-        AddFilterTextbox.Text = ""
-        AddFilterTextbox.Focus()
+        AddFilterTextBox.Text = ""
+        AddFilterTextBox.Focus()
 
         If filter IsNot Nothing Then
             AddSearchFilterAndRefilter(filter)

@@ -123,7 +123,7 @@ Partial Public Class StylePanel
 			SectionSpacingTextBox_LostKeyboardFocus()
 			CategorySpacingTextBox_LostKeyboardFocus()
 			ParagraphSpacingTextBox_LostKeyboardFocus()
-			QuantityColumWidthTextBox_LostKeyboardFocus()
+			QuantityColumnWidthTextBox_LostKeyboardFocus()
 		End If
 		' True also when only the name box was edited and has not lost focus yet.
 		If (Not _unsavedChanges) AndAlso
@@ -519,7 +519,7 @@ Partial Public Class StylePanel
 		End If
 	End Sub
 
-	Private Sub QuantityColumWidthTextBox_LostKeyboardFocus()
+	Private Sub QuantityColumnWidthTextBox_LostKeyboardFocus()
 		Dim value As Double
 		If Double.TryParse(QuantityColumnWidthTextBox.Text, value) AndAlso
 		   value >= 0.0 AndAlso
