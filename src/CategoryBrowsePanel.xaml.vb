@@ -157,8 +157,8 @@ Partial Public Class CategoryBrowsePanel
     End Event
 
     Private Sub RaiseIncludeEvent()
-        Dim selectedCategoryChangedEventArgs As New RoutedEventArgs(CategoryBrowsePanel.IncludeEvent)
-        MyBase.RaiseEvent(selectedCategoryChangedEventArgs)
+        Dim includeEventArgs As New RoutedEventArgs(CategoryBrowsePanel.IncludeEvent)
+        MyBase.RaiseEvent(includeEventArgs)
     End Sub
 
     ''' <summary>

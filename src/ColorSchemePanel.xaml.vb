@@ -354,17 +354,17 @@ Public Class ColorSchemePanel
 
         ColorSchemeListBox.Items.Clear()
 
-        For Each cs2 In ColorScheme.ColorSchemes.Values
+        For Each scheme In ColorScheme.ColorSchemes.Values
 
-            Dim lbi2 As New ListBoxItem()
+            Dim schemeListBoxItem As New ListBoxItem()
 
-            lbi2.Content = cs2.Name
-            lbi2.Tag = cs2
+            schemeListBoxItem.Content = scheme.Name
+            schemeListBoxItem.Tag = scheme
 
-            ColorSchemeListBox.Items.Add(lbi2)
+            ColorSchemeListBox.Items.Add(schemeListBoxItem)
 
-            If cs2.ColorSchemeID = _selectedColorSchemeID Then
-                selectedItem = lbi2
+            If scheme.ColorSchemeID = _selectedColorSchemeID Then
+                selectedItem = schemeListBoxItem
             End If
 
         Next

@@ -16,24 +16,24 @@ Public Class DeleteCalendarRecipesEditCommand
     ''' Kept as passed and walked on every Execute and Unexecute, so it must yield the same IDs each
     ''' time.
     ''' </summary>
-    Private _calendarRecipes As IEnumerable(Of Integer)
+    Private _calendarRecipeIDs As IEnumerable(Of Integer)
 
-    Public Sub New(ByVal recipeID As Integer, ByVal calendarRecipes As IEnumerable(Of Integer))
+    Public Sub New(ByVal recipeID As Integer, ByVal calendarRecipeIDs As IEnumerable(Of Integer))
         Me.Description = "Delete Calendar Recipes"
         Me.RecipeID = recipeID
-        _calendarRecipes = calendarRecipes
+        _calendarRecipeIDs = calendarRecipeIDs
     End Sub
 
     Public Sub Execute() _
                Implements IEditCommand.Execute
-        For Each calendarRecipeID In _calendarRecipes
+        For Each calendarRecipeID In _calendarRecipeIDs
             CalendarRecipe.Delete(calendarRecipeID)
         Next
     End Sub
 
     Public Sub Unexecute() _
                Implements IEditCommand.Unexecute
-        For Each calendarRecipeID In _calendarRecipes
+        For Each calendarRecipeID In _calendarRecipeIDs
             CalendarRecipe.Undelete(calendarRecipeID)
         Next
     End Sub

@@ -97,26 +97,26 @@ Public Class DisplayOptionsWindow
     ''' if both custom names are equal.
     ''' </summary>
     Private Sub PopulateUnitDisplayCustomListBox()
-        Dim UnitVn As Integer
-        Dim UnitSingular, UnitPlural, ItemText As String
+        Dim UnitNumber As Integer
+        Dim UnitSingular, CustomPlural, ItemText As String
         Dim lbi As ListBoxItem
 
-        For UnitVn = 1 To 56
-            UnitSingular = Quantity.UnitStringSingular(UnitVn)
+        For UnitNumber = 1 To 56
+            UnitSingular = Quantity.UnitStringSingular(UnitNumber)
             Dim UnitSingularSetting As String = "UnitDisplay " & UnitSingular
             Dim UnitPluralSetting As String = "UnitDisplayPlural " & UnitSingular
             If UserSetting.UserSettings.ContainsKey(UnitSingularSetting) _
             AndAlso UserSetting.UserSettings.ContainsKey(UnitPluralSetting) Then
 
                 Dim CustomSingular As String = UserSetting.UserSettings(UnitSingularSetting).TextValue
-                UnitPlural = UserSetting.UserSettings(UnitPluralSetting).TextValue
+                CustomPlural = UserSetting.UserSettings(UnitPluralSetting).TextValue
 
                 ItemText = StrConv(UnitSingular, VbStrConv.ProperCase) & ": " & CustomSingular
-                If CustomSingular <> UnitPlural Then ItemText &= ", " & UnitPlural
+                If CustomSingular <> CustomPlural Then ItemText &= ", " & CustomPlural
 
                 lbi = New ListBoxItem()
                 lbi.Content = ItemText
-                lbi.Tag = UnitVn
+                lbi.Tag = UnitNumber
 
                 UnitDisplayCustomListBox.Items.Add(lbi)
             End If
@@ -239,15 +239,15 @@ Public Class DisplayOptionsWindow
     Private Sub UnitDisplayCustomEditButton_Click()
         If UnitDisplayCustomListBox.SelectedItem IsNot Nothing Then
             Dim lbi As ListBoxItem = DirectCast(UnitDisplayCustomListBox.SelectedItem, ListBoxItem)
-            Dim UnitVn As Integer = CInt(lbi.Tag)
-            Dim UnitSingular As String = Quantity.UnitStringSingular(UnitVn)
+            Dim UnitNumber As Integer = CInt(lbi.Tag)
+            Dim UnitSingular As String = Quantity.UnitStringSingular(UnitNumber)
             Dim UnitSingularSetting As String = "UnitDisplay " & UnitSingular
             Dim UnitPluralSetting As String = "UnitDisplayPlural " & UnitSingular
             If UserSetting.UserSettings.ContainsKey(UnitSingularSetting) _
             AndAlso UserSetting.UserSettings.ContainsKey(UnitPluralSetting) Then
                 Dim singular As String = UserSetting.UserSettings(UnitSingularSetting).TextValue
                 Dim plural As String = UserSetting.UserSettings(UnitPluralSetting).TextValue
-                Dim EditDialog As New CustomUnitEditDialog(singular, plural, UnitVn)
+                Dim EditDialog As New CustomUnitEditDialog(singular, plural, UnitNumber)
                 EditDialog.Owner = Me
                 ' ShowDialog returns a nullable Boolean. Cancel, or closing the dialog, gives
                 ' False or Nothing, and nothing is saved.
@@ -257,13 +257,13 @@ Public Class DisplayOptionsWindow
                     UserSetting.UserSettings(UnitSingularSetting).TextValue = _
                         If(EditDialog.SingularUnitTextBox.Text.Trim().Length > 0, _
                            EditDialog.SingularUnitTextBox.Text.Trim(), _
-                           Quantity.UnitStringSingular(UnitVn))
+                           Quantity.UnitStringSingular(UnitNumber))
                     UserSetting.UserSettings(UnitSingularSetting).Update()
 
                     UserSetting.UserSettings(UnitPluralSetting).TextValue = _
                         If(EditDialog.PluralUnitTextBox.Text.Trim().Length > 0, _
                            EditDialog.PluralUnitTextBox.Text.Trim(), _
-                           Quantity.UnitStringPlural(UnitVn))
+                           Quantity.UnitStringPlural(UnitNumber))
                     UserSetting.UserSettings(UnitPluralSetting).Update()
 
                     ' This must build the same text as PopulateUnitDisplayCustomListBox so an

@@ -24,9 +24,9 @@ Public Class EditRecipeEditCommand
     Public Sub Execute() _
                Implements IEditCommand.Execute
         ' Read before the update so the previous version can be written back on the next call.
-        Dim clone As Recipe = Recipe.FindByRecipeID(_recipe.RecipeID)
+        Dim storedRecipe As Recipe = Recipe.FindByRecipeID(_recipe.RecipeID)
         _recipe.Update()
-        _recipe = clone
+        _recipe = storedRecipe
     End Sub
 
     Public Sub Unexecute() _

@@ -23,25 +23,25 @@ Public Class EditRecipeThumbnailEditCommand
 
     Public Sub Execute() _
                Implements IEditCommand.Execute
-       Dim fileTargetFilename As String = Path.Combine(My.Application.LibraryFolderPath, "Thumbnails", Me.RecipeID & ".jpg")
-       Dim fileExistingFilename As String = Nothing
+        Dim thumbnailPath As String = Path.Combine(My.Application.LibraryFolderPath, "Thumbnails", Me.RecipeID & ".jpg")
+        Dim parkedFilename As String = Nothing
 
-        If File.Exists(fileTargetFilename) Then
+        If File.Exists(thumbnailPath) Then
             ' A fresh GUID name keeps the displaced thumbnail from overwriting anything already
             ' parked in Temp.
-            fileExistingFilename = String.Concat(Guid.NewGuid.ToString, ".jpg")
-            File.Move(fileTargetFilename, Path.Combine(My.Application.LibraryFolderPath, "Thumbnails", "Temp", fileExistingFilename))
+            parkedFilename = String.Concat(Guid.NewGuid.ToString, ".jpg")
+            File.Move(thumbnailPath, Path.Combine(My.Application.LibraryFolderPath, "Thumbnails", "Temp", parkedFilename))
         End If
         ' Nothing means no replacement, so the recipe is left without a thumbnail.
         If Me.Filename IsNot Nothing Then
-            Dim fileTargetFilename2 As String = Path.Combine(My.Application.LibraryFolderPath, "Thumbnails", "Temp", Me.Filename)
-            If File.Exists(fileTargetFilename2) Then
-                File.Move(fileTargetFilename2, fileTargetFilename)
+            Dim replacementPath As String = Path.Combine(My.Application.LibraryFolderPath, "Thumbnails", "Temp", Me.Filename)
+            If File.Exists(replacementPath) Then
+                File.Move(replacementPath, thumbnailPath)
             End If
         End If
         ' Example: Filename "a.jpg" moves into 42.jpg, the old 42.jpg goes to Temp\<guid>.jpg, and
         ' Filename becomes that name for undo. Nothing if there was no thumbnail.
-        Me.Filename = fileExistingFilename
+        Me.Filename = parkedFilename
     End Sub
 
     Public Sub Unexecute() _

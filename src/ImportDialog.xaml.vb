@@ -11,8 +11,8 @@ Imports QuabeLix.Database.Lexicon
 ''' </summary>
 Partial Public Class ImportDialog
     Private _bw As BackgroundWorker
-    Private _mi As MmfImporter
-    Private _mx2 As Mx2Importer
+    Private _mmfImporter As MmfImporter
+    Private _mx2Importer As Mx2Importer
     Private _filenames As IEnumerable(Of String)
     Private _cookbook As String
     Private _website As String
@@ -109,12 +109,12 @@ Partial Public Class ImportDialog
 
                 ' Load file
 
-                _mi = New MmfImporter()
-                _mi.LoadFromFile(filename)
+                _mmfImporter = New MmfImporter()
+                _mmfImporter.LoadFromFile(filename)
 
                 ' Parse recipes
 
-                For recipeIndex = 0 To _mi.RecipeCount - 1
+                For recipeIndex = 0 To _mmfImporter.RecipeCount - 1
 
                     ' Check for cancellation
 
@@ -141,7 +141,7 @@ Partial Public Class ImportDialog
                     Dim categoryIDs As HashSet(Of Integer) = Nothing
                     Dim tagNames As IEnumerable(Of String) = Nothing
                     ' The steps below use all three outputs without a null check.
-                    _mi.ParseRecipe(recipeIndex, newRecipe, categoryIDs, tagNames)
+                    _mmfImporter.ParseRecipe(recipeIndex, newRecipe, categoryIDs, tagNames)
 
                     ' Proper case the name
 
@@ -231,7 +231,7 @@ Partial Public Class ImportDialog
 
                 ' Update recipe count
 
-                currentRecipeCount += _mi.RecipeCount
+                currentRecipeCount += _mmfImporter.RecipeCount
 
                 ' MX2 format
 
@@ -239,12 +239,12 @@ Partial Public Class ImportDialog
 
                 ' Load file
 
-                _mx2 = New Mx2Importer()
-                _mx2.LoadFromFile(filename)
+                _mx2Importer = New Mx2Importer()
+                _mx2Importer.LoadFromFile(filename)
 
                 ' Parse recipes
 
-                For recipeIndex = 0 To _mx2.RecipeCount - 1
+                For recipeIndex = 0 To _mx2Importer.RecipeCount - 1
 
                     ' Check for cancellation
 
@@ -265,7 +265,7 @@ Partial Public Class ImportDialog
                     Dim newRecipe As Recipe = Nothing
                     Dim categoryIDs As HashSet(Of Integer) = Nothing
                     Dim tagNames As IEnumerable(Of String) = Nothing
-                    _mx2.ParseRecipe(recipeIndex, newRecipe, categoryIDs, tagNames)
+                    _mx2Importer.ParseRecipe(recipeIndex, newRecipe, categoryIDs, tagNames)
 
                     ' Proper case the name
 
@@ -341,7 +341,7 @@ Partial Public Class ImportDialog
 
                 ' Update recipe count
 
-                currentRecipeCount += _mx2.RecipeCount
+                currentRecipeCount += _mx2Importer.RecipeCount
 
             End If
 

@@ -49,18 +49,18 @@ Public Class ImportFileDialog
 #Region "Control Events"
     Private Sub ImportButton_Click(sender As Object, e As Windows.RoutedEventArgs)
         'Import the appropriate file(s)...information provided to the ImportDialog include Filenames, CategoryIDs, TagIDs, and metadata...and here we will output the RecipeIDs for updating
-        Dim MyCookbook As String = Nothing
+        Dim cookbook As String = Nothing
         ' Unchecked fields are passed as Nothing rather than whatever text their boxes still
         ' hold.
-        If CookbookCheckBox.IsChecked Then MyCookbook = CookbookComboBox.Text
-        Dim MyWebsite As String = Nothing
-        If WebsiteCheckBox.IsChecked Then MyWebsite = WebsiteTextBox.Text
-        Dim MySource As String = Nothing
-        If SourceCheckBox.IsChecked Then MySource = SourceTextBox.Text
-        Dim MyAuthor As String = Nothing
-        If AuthorCheckBox.IsChecked Then MyAuthor = AuthorTextBox.Text
+        If CookbookCheckBox.IsChecked Then cookbook = CookbookComboBox.Text
+        Dim website As String = Nothing
+        If WebsiteCheckBox.IsChecked Then website = WebsiteTextBox.Text
+        Dim source As String = Nothing
+        If SourceCheckBox.IsChecked Then source = SourceTextBox.Text
+        Dim author As String = Nothing
+        If AuthorCheckBox.IsChecked Then author = AuthorTextBox.Text
 
-        Dim importer As New ImportDialog(_filenames, MyCookbook, MyWebsite, MySource, MyAuthor, _categoryIDs, _tagIDs)
+        Dim importer As New ImportDialog(_filenames, cookbook, website, source, author, _categoryIDs, _tagIDs)
         importer.Owner = Me
         ' The result and the new recipe and tag IDs come from the progress dialog.
         DialogResult = importer.ShowDialog
@@ -90,44 +90,44 @@ Public Class ImportFileDialog
 
     Private Sub IncludeCategory(sender As Object, e As RoutedEventArgs)
         SearchPopup.IsOpen = False
-        Dim Brows As CategoryBrowsePanel = DirectCast(e.OriginalSource, CategoryBrowsePanel)
+        Dim categoryBrowsePanel As CategoryBrowsePanel = DirectCast(e.OriginalSource, CategoryBrowsePanel)
         ' Picking a category already included only closes the popup; no second breadcrumb is
         ' added.
-        If _categoryIDs.Contains(Brows.SelectedCategoryID) Then
+        If _categoryIDs.Contains(categoryBrowsePanel.SelectedCategoryID) Then
             Exit Sub
         Else
-            _categoryIDs.Add(Brows.SelectedCategoryID)
+            _categoryIDs.Add(categoryBrowsePanel.SelectedCategoryID)
         End If
 
         'Add a lovely little breadcrumb to our panel
-        Dim Bc As New SearchFilterBreadcrumb(MyBreadcrumbPanel.Children.Count, Brows.SelectedCategoryID, -1)
-        Bc.Margin = New Windows.Thickness(0, 0, 0, 4)
+        Dim breadcrumb As New SearchFilterBreadcrumb(MyBreadcrumbPanel.Children.Count, categoryBrowsePanel.SelectedCategoryID, -1)
+        breadcrumb.Margin = New Windows.Thickness(0, 0, 0, 4)
 
-        Me.MyBreadcrumbPanel.Children.Add(Bc)
+        Me.MyBreadcrumbPanel.Children.Add(breadcrumb)
     End Sub
 
     Private Sub IncludeTag(sender As Object, e As RoutedEventArgs)
         SearchPopup.IsOpen = False
-        Dim Brows As TagBrowsePanel = DirectCast(e.OriginalSource, TagBrowsePanel)
+        Dim tagBrowsePanel As TagBrowsePanel = DirectCast(e.OriginalSource, TagBrowsePanel)
         ' Picking a tag already included only closes the popup; no second breadcrumb is added.
-        If _tagIDs.Contains(Brows.SelectedTagID) Then
+        If _tagIDs.Contains(tagBrowsePanel.SelectedTagID) Then
             Exit Sub
         Else
-            _tagIDs.Add(Brows.SelectedTagID)
+            _tagIDs.Add(tagBrowsePanel.SelectedTagID)
         End If
 
         'Add a lovely little breadcrumb to our panel
-        Dim Bc As New SearchFilterBreadcrumb(MyBreadcrumbPanel.Children.Count, -1, Brows.SelectedTagID)
-        Bc.Margin = New Windows.Thickness(0, 0, 0, 4)
+        Dim breadcrumb As New SearchFilterBreadcrumb(MyBreadcrumbPanel.Children.Count, -1, tagBrowsePanel.SelectedTagID)
+        breadcrumb.Margin = New Windows.Thickness(0, 0, 0, 4)
 
-        Me.MyBreadcrumbPanel.Children.Add(Bc)
+        Me.MyBreadcrumbPanel.Children.Add(breadcrumb)
     End Sub
 
     Private Sub RemoveCategory(sender As Object, e As RoutedEventArgs)
-        Dim Bc As SearchFilterBreadcrumb = DirectCast(e.OriginalSource, SearchFilterBreadcrumb)
+        Dim breadcrumb As SearchFilterBreadcrumb = DirectCast(e.OriginalSource, SearchFilterBreadcrumb)
 
         'Fix indexes
-        For i As Integer = Bc.Index + 1 To MyBreadcrumbPanel.Children.Count - 1
+        For i As Integer = breadcrumb.Index + 1 To MyBreadcrumbPanel.Children.Count - 1
             ' Each breadcrumb's Index is its position in the panel, because it is set from
             ' Children.Count when added. Later breadcrumbs are shifted down first so RemoveAt
             ' below still hits the right child. Removing index 1 of 3 moves the old index 2 to
@@ -135,13 +135,13 @@ Public Class ImportFileDialog
             DirectCast(MyBreadcrumbPanel.Children(i), SearchFilterBreadcrumb).Index -= 1
         Next
 
-        MyBreadcrumbPanel.Children.RemoveAt(Bc.Index)
+        MyBreadcrumbPanel.Children.RemoveAt(breadcrumb.Index)
         ' A category breadcrumb is created with a tag ID of -1 and a tag breadcrumb with a
         ' category ID of -1, so a positive CategoryID marks a category.
-        If Bc.CategoryID > 0 Then
-            _categoryIDs.Remove(Bc.CategoryID)
+        If breadcrumb.CategoryID > 0 Then
+            _categoryIDs.Remove(breadcrumb.CategoryID)
         Else
-            _tagIDs.Remove(Bc.TagID)
+            _tagIDs.Remove(breadcrumb.TagID)
         End If
     End Sub
 #End Region

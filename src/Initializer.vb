@@ -251,7 +251,6 @@ Public Class Initializer
 
                     ' Example: " 4 Servings" becomes "4 servings", loses its suffix to give
                     ' "4", and stores 4. Text such as "4-6" fails to parse and stores NULL.
-                    ' The timeInMinutes variable is reused here for the count.
                     Dim servingString = rdr.GetString(6).Trim().ToLower()
                     If servingString.EndsWith(" serving") Then
                         servingString = servingString.Substring(0, servingString.Length - 8)
@@ -260,8 +259,9 @@ Public Class Initializer
                         servingString = servingString.Substring(0, servingString.Length - 9)
                     End If
 
-                    If Int32.TryParse(servingString, timeInMinutes) AndAlso timeInMinutes > 0 Then
-                        insertParameters(6).Value = timeInMinutes
+                    Dim servings As Integer
+                    If Int32.TryParse(servingString, servings) AndAlso servings > 0 Then
+                        insertParameters(6).Value = servings
                     Else
                         insertParameters(6).Value = DBNull.Value
                     End If

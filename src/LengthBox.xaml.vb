@@ -10,13 +10,12 @@ Public Class LengthBox
 
     Public Property Value As Double
         Get
-            Dim letext = uxTextBox.Text
-            Dim lenumero As Double
-            If Double.TryParse(letext, lenumero) Then
+            Dim inches As Double
+            If Double.TryParse(uxTextBox.Text, inches) Then
                 ' WPF units are 1/96 inch, so "1.5" gives 144. Reading also stores the result as
                 ' the last good value, which LostFocus compares against.
-                _previousValue = lenumero * 96
-                Return lenumero * 96
+                _previousValue = inches * 96
+                Return inches * 96
             Else
                 _previousValue = 0
                 Return 0
@@ -32,11 +31,10 @@ Public Class LengthBox
 
     Public ReadOnly Property InchValue As Double
         Get
-            Dim letext = uxTextBox.Text
-            Dim lenumero As Double
-            If Double.TryParse(letext, lenumero) Then
-                _previousValue = lenumero * 96
-                Return lenumero
+            Dim inches As Double
+            If Double.TryParse(uxTextBox.Text, inches) Then
+                _previousValue = inches * 96
+                Return inches
             Else
                 _previousValue = 0
                 Return 0
@@ -45,16 +43,14 @@ Public Class LengthBox
     End Property
 
     Private Sub uxTextBox_LostFocus(sender As Object, e As RoutedEventArgs)
-        Dim letext = uxTextBox.Text
-        Dim lenumero As Double
-        If Double.TryParse(letext, lenumero) Then
-        Else
+        Dim inches As Double
+        If Not Double.TryParse(uxTextBox.Text, inches) Then
             ' Unparsable text, such as a lone ".", is replaced by the last good value.
             uxTextBox.Text = Format(_previousValue / 96, "0.##")
         End If
         ' Copy before reading Value, because the getter overwrites _previousValue.
-        Dim anciennevaleur = _previousValue
-        If anciennevaleur <> Me.Value Then
+        Dim previousValue = _previousValue
+        If previousValue <> Me.Value Then
             RaiseEvent ValueChanged()
         End If
     End Sub

@@ -178,11 +178,11 @@ Partial Public Class MealPlannerPanel
 					' Relies on CreateItem's layout: the Border's child is a Grid whose first
 					' child is the view button and second the remove button.
 					Dim g = DirectCast(b.Child, Grid)
-					Dim b1 = DirectCast(g.Children(0), Button)
-					Dim b2 = DirectCast(g.Children(1), Button)
-					b1.Content = Recipe.RecipeNames(recipeID)
-					b1.ToolTip = "View """ & Recipe.RecipeNames(recipeID) & """."
-					b2.ToolTip = "Remove """ & Recipe.RecipeNames(recipeID) & """ from the calendar."
+					Dim viewButton = DirectCast(g.Children(0), Button)
+					Dim removeButton = DirectCast(g.Children(1), Button)
+					viewButton.Content = Recipe.RecipeNames(recipeID)
+					viewButton.ToolTip = "View """ & Recipe.RecipeNames(recipeID) & """."
+					removeButton.ToolTip = "Remove """ & Recipe.RecipeNames(recipeID) & """ from the calendar."
 				End If
 			Next b
 		Next sp
@@ -320,9 +320,9 @@ Partial Public Class MealPlannerPanel
 	End Function
 
 	Private Function RevertRemoveCalendarRecipe(o As Object) As Object
-		Dim mi As CalendarRecipe = DirectCast(o, CalendarRecipe)
-		AddCalendarRecipe(mi)
-		Return mi
+		Dim cr As CalendarRecipe = DirectCast(o, CalendarRecipe)
+		AddCalendarRecipe(cr)
+		Return cr
 	End Function
 
 	''' <summary>
@@ -337,25 +337,25 @@ Partial Public Class MealPlannerPanel
 		g.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Star)})
 		g.ColumnDefinitions.Add(New ColumnDefinition With {.Width = New GridLength(1, GridUnitType.Auto)})
 
-		Dim b1 As New Button
-		b1.Content = Recipe.RecipeNames(cr.RecipeID)
-		b1.ToolTip = "View """ & Recipe.RecipeNames(cr.RecipeID) & """."
-		b1.Margin = New Windows.Thickness(4, 0, 2, 0)
-		b1.VerticalAlignment = Windows.VerticalAlignment.Center
-		b1.Tag = New Utilities.Pair(Of CalendarRecipe, String)(cr, "display")
-		b1.HorizontalAlignment = Windows.HorizontalAlignment.Left
-		b1.Style = DirectCast(FindResource("LinkButtonStyle"), System.Windows.Style)
-		Grid.SetColumn(b1, 0)
-		g.Children.Add(b1)
+		Dim viewButton As New Button
+		viewButton.Content = Recipe.RecipeNames(cr.RecipeID)
+		viewButton.ToolTip = "View """ & Recipe.RecipeNames(cr.RecipeID) & """."
+		viewButton.Margin = New Windows.Thickness(4, 0, 2, 0)
+		viewButton.VerticalAlignment = Windows.VerticalAlignment.Center
+		viewButton.Tag = New Utilities.Pair(Of CalendarRecipe, String)(cr, "display")
+		viewButton.HorizontalAlignment = Windows.HorizontalAlignment.Left
+		viewButton.Style = DirectCast(FindResource("LinkButtonStyle"), System.Windows.Style)
+		Grid.SetColumn(viewButton, 0)
+		g.Children.Add(viewButton)
 
-		b1 = New Button
-		b1.ToolTip = "Remove """ & Recipe.RecipeNames(cr.RecipeID) & """ from the calendar."
-		b1.Template = DirectCast(FindResource("RemoveButtonTemplate"), System.Windows.Controls.ControlTemplate)
-		b1.Margin = New Windows.Thickness(2)
-		b1.VerticalAlignment = Windows.VerticalAlignment.Center
-		b1.Tag = New Utilities.Pair(Of CalendarRecipe, String)(cr, "remove")
-		Grid.SetColumn(b1, 1)
-		g.Children.Add(b1)
+		Dim removeButton As New Button
+		removeButton.ToolTip = "Remove """ & Recipe.RecipeNames(cr.RecipeID) & """ from the calendar."
+		removeButton.Template = DirectCast(FindResource("RemoveButtonTemplate"), System.Windows.Controls.ControlTemplate)
+		removeButton.Margin = New Windows.Thickness(2)
+		removeButton.VerticalAlignment = Windows.VerticalAlignment.Center
+		removeButton.Tag = New Utilities.Pair(Of CalendarRecipe, String)(cr, "remove")
+		Grid.SetColumn(removeButton, 1)
+		g.Children.Add(removeButton)
 
 		With b
 			.Height = 29

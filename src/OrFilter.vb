@@ -56,13 +56,13 @@ Public Class OrFilter
 #Region " IsEqual "
     Protected Overrides Function IsEqual(ByVal obj As Object) As Boolean
         If TypeOf obj Is OrFilter Then
-            Dim ofx As OrFilter = CType(obj, OrFilter)
+            Dim other As OrFilter = CType(obj, OrFilter)
             ' Equality ignores label, value and this filter's own mode. It compares children
             ' pairwise in order, so the same children in another order are not equal.
-            If _filters.Count = ofx._filters.Count Then
+            If _filters.Count = other._filters.Count Then
                 Dim i As Integer = 0
                 While i < _filters.Count
-                    If Not _filters.ElementAtOrDefault(i).Equals(ofx._filters.ElementAtOrDefault(i)) Then Return False
+                    If Not _filters.ElementAtOrDefault(i).Equals(other._filters.ElementAtOrDefault(i)) Then Return False
                     i += 1
                 End While
                 Return True
@@ -77,8 +77,8 @@ Public Class OrFilter
         Dim recipeIDs As New System.Collections.Generic.HashSet(Of Integer)
         ' Children's own include/exclude modes are not applied here; only their raw ID sets are
         ' united.
-        For Each rsf As RecipeFilter In _filters
-            recipeIDs.UnionWith(rsf.GetRecipeIDs)
+        For Each filter As RecipeFilter In _filters
+            recipeIDs.UnionWith(filter.GetRecipeIDs)
         Next
         Return recipeIDs
     End Function
@@ -87,8 +87,8 @@ Public Class OrFilter
         Get
             ' One invalid child, e.g. a TagFilter whose user category was deleted, makes the whole
             ' filter invalid.
-            For Each rsf As RecipeFilter In _filters
-                If Not rsf.IsValid Then Return False
+            For Each filter As RecipeFilter In _filters
+                If Not filter.IsValid Then Return False
             Next
             Return True
         End Get

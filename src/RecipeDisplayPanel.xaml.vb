@@ -102,12 +102,12 @@ Partial Public Class RecipeDisplayPanel
         ' dt is read here and must not be Nothing. The user's selected style and colour scheme are
         ' used only when the ticket leaves them empty.
         Dim displayStyle As QuabeLix.Database.Settings.Style = dt.Style
-        Dim c As ColorScheme = dt.ColorScheme
+        Dim displayColorScheme As ColorScheme = dt.ColorScheme
         If displayStyle Is Nothing Then
             displayStyle = QuabeLix.Database.Settings.Style.Styles(UserSetting.UserSettings("SelectedStyleID").IntegerValue).Copy
         End If
-        If c Is Nothing Then
-            c = ColorScheme.ColorSchemes(UserSetting.UserSettings("SelectedColorSchemeID").IntegerValue)
+        If displayColorScheme Is Nothing Then
+            displayColorScheme = ColorScheme.ColorSchemes(UserSetting.UserSettings("SelectedColorSchemeID").IntegerValue)
         End If
 
         ' Add the heading thickness to the spacing because of the way the document is displayed
@@ -126,7 +126,7 @@ Partial Public Class RecipeDisplayPanel
         ' Get a flow document for the recipe display
         Dim fdRecipe As FlowDocument = rd.GetFlowDocument
 
-        fdRecipe.Background = c.BackgroundColor.GetBrush
+        fdRecipe.Background = displayColorScheme.BackgroundColor.GetBrush
         fdRecipe.Cursor = Cursors.Arrow
 
         ' The new document goes to whichever viewer is visible, so the current view mode is kept

@@ -235,12 +235,12 @@ Public Class RecipeEditDialog
 
             ' Add Photos
 
-            Dim photoIDs = RecipePhoto.FindAllByRecipeID(_recipe.RecipeID)
+            Dim photos = RecipePhoto.FindAllByRecipeID(_recipe.RecipeID)
             ' -1 means there is no main photo. SaveChanges compares this value against the
             ' first photo's ID.
             _firstRecipePhotoID = -1
-            For i = 0 To photoIDs.Count - 1
-                Dim rp = photoIDs(i)
+            For i = 0 To photos.Count - 1
+                Dim rp = photos(i)
                 If i = 0 Then _firstRecipePhotoID = rp.RecipePhotoID
                 Dim ib As ImageSource = Nothing
                 Try
@@ -438,11 +438,11 @@ Public Class RecipeEditDialog
     ''' orders 1 and 3 it returns 4, and with an empty list it returns 2.
     ''' </summary>
     Private Function GetNextPhotoSortOrder() As Integer
-        Dim maxIndex As Integer = 1
-        For Each rp As Image In PhotoListBox.Items
-            maxIndex = Math.Max(DirectCast(rp.Tag, RecipePhoto).SortOrder, maxIndex)
+        Dim maxSortOrder As Integer = 1
+        For Each photoImage As Image In PhotoListBox.Items
+            maxSortOrder = Math.Max(DirectCast(photoImage.Tag, RecipePhoto).SortOrder, maxSortOrder)
         Next
-        Return maxIndex + 1 ' order is one-based, not zero-based
+        Return maxSortOrder + 1 ' order is one-based, not zero-based
     End Function
 
 #End Region
@@ -535,21 +535,21 @@ Public Class RecipeEditDialog
 
     Private Sub MoveUpPhotoButton_Click()
         ' The button is only enabled for a single selected photo that is not at the top, so
-        ' index2 is never negative. The two photos swap sort orders and the selected item
+        ' upperIndex is never negative. The two photos swap sort orders and the selected item
         ' takes the upper place.
-        Dim index As Integer = PhotoListBox.SelectedIndex
-        Dim index2 As Integer = index - 1
-        Dim rp1 As Image = DirectCast(PhotoListBox.Items(index), Image)
-        Dim rp2 As Image = DirectCast(PhotoListBox.Items(index2), Image)
-        Dim p1 = DirectCast(rp1.Tag, RecipePhoto)
-        Dim p2 = DirectCast(rp2.Tag, RecipePhoto)
-        Dim i As Integer = p1.SortOrder
-        p1.SortOrder = p2.SortOrder
-        p2.SortOrder = i
+        Dim lowerIndex As Integer = PhotoListBox.SelectedIndex
+        Dim upperIndex As Integer = lowerIndex - 1
+        Dim lowerImage As Image = DirectCast(PhotoListBox.Items(lowerIndex), Image)
+        Dim upperImage As Image = DirectCast(PhotoListBox.Items(upperIndex), Image)
+        Dim lowerPhoto = DirectCast(lowerImage.Tag, RecipePhoto)
+        Dim upperPhoto = DirectCast(upperImage.Tag, RecipePhoto)
+        Dim sortOrder As Integer = lowerPhoto.SortOrder
+        lowerPhoto.SortOrder = upperPhoto.SortOrder
+        upperPhoto.SortOrder = sortOrder
 
-        PhotoListBox.Items.Remove(rp1)
-        PhotoListBox.Items.Insert(index2, rp1)
-        PhotoListBox.SelectedIndex = index2
+        PhotoListBox.Items.Remove(lowerImage)
+        PhotoListBox.Items.Insert(upperIndex, lowerImage)
+        PhotoListBox.SelectedIndex = upperIndex
 
         MoveUpPhotoButton.IsEnabled = PhotoListBox.SelectedIndex > 0
         MoveDownPhotoButton.IsEnabled = PhotoListBox.SelectedIndex < (PhotoListBox.Items.Count - 1)
@@ -558,23 +558,23 @@ Public Class RecipeEditDialog
     End Sub
 
     Private Sub MoveDownPhotoButton_Click()
-        ' Moving down is done by moving the next item up. Here index is the item below the
-        ' selection and index2 is the selection, so the item below is removed and reinserted
-        ' above it, and the selected photo ends up at index. Sort orders are swapped, not
+        ' Moving down is done by moving the next item up. Here lowerIndex is the item below the
+        ' selection and upperIndex is the selection, so the item below is removed and reinserted
+        ' above it, and the selected photo ends up at lowerIndex. Sort orders are swapped, not
         ' renumbered.
-        Dim index As Integer = PhotoListBox.SelectedIndex + 1
-        Dim index2 As Integer = index - 1
-        Dim rp1 As Image = DirectCast(PhotoListBox.Items(index), Image)
-        Dim rp2 As Image = DirectCast(PhotoListBox.Items(index2), Image)
-        Dim p1 = DirectCast(rp1.Tag, RecipePhoto)
-        Dim p2 = DirectCast(rp2.Tag, RecipePhoto)
-        Dim i As Integer = p1.SortOrder
-        p1.SortOrder = p2.SortOrder
-        p2.SortOrder = i
+        Dim lowerIndex As Integer = PhotoListBox.SelectedIndex + 1
+        Dim upperIndex As Integer = lowerIndex - 1
+        Dim lowerImage As Image = DirectCast(PhotoListBox.Items(lowerIndex), Image)
+        Dim upperImage As Image = DirectCast(PhotoListBox.Items(upperIndex), Image)
+        Dim lowerPhoto = DirectCast(lowerImage.Tag, RecipePhoto)
+        Dim upperPhoto = DirectCast(upperImage.Tag, RecipePhoto)
+        Dim sortOrder As Integer = lowerPhoto.SortOrder
+        lowerPhoto.SortOrder = upperPhoto.SortOrder
+        upperPhoto.SortOrder = sortOrder
 
-        PhotoListBox.Items.Remove(rp1)
-        PhotoListBox.Items.Insert(index2, rp1)
-        PhotoListBox.SelectedIndex = index
+        PhotoListBox.Items.Remove(lowerImage)
+        PhotoListBox.Items.Insert(upperIndex, lowerImage)
+        PhotoListBox.SelectedIndex = lowerIndex
 
         MoveUpPhotoButton.IsEnabled = PhotoListBox.SelectedIndex > 0
         MoveDownPhotoButton.IsEnabled = PhotoListBox.SelectedIndex < (PhotoListBox.Items.Count - 1)
@@ -784,13 +784,13 @@ Public Class RecipeEditDialog
 
         ' Create scaled image
         bi = New BitmapImage
-        Using fs2 = New FileStream(filename, FileMode.Open, FileAccess.Read)
+        Using fs = New FileStream(filename, FileMode.Open, FileAccess.Read)
             Try
                 bi.BeginInit()
                 bi.DecodePixelWidth = scaledWidth
                 bi.DecodePixelHeight = scaledHeight
                 bi.CacheOption = BitmapCacheOption.OnLoad
-                bi.StreamSource = fs2
+                bi.StreamSource = fs
                 bi.EndInit()
             Catch ex As NotSupportedException
                 Throw New ImageFormatNotSupportedException()
@@ -845,22 +845,22 @@ Public Class RecipeEditDialog
 
     Private Sub IncludeTag(ByVal sender As Object, ByVal e As RoutedEventArgs)
         SearchPopup.IsOpen = False
-        Dim cbp = DirectCast(e.OriginalSource, TagBrowsePanel)
+        Dim tagBrowsePanel = DirectCast(e.OriginalSource, TagBrowsePanel)
 
         ' If the tag is already included in this search filter
         ' still close the popup but do
         ' absolutely nothing. Otherwise, add it to the CurrentTagIDs collection
         ' and to the UI.
 
-        If _currentTagIDs.Contains(cbp.SelectedTagID) = False Then
+        If _currentTagIDs.Contains(tagBrowsePanel.SelectedTagID) = False Then
 
             ' If currently, nothing's filtered
             If _currentCategoryIDs.Count + _currentTagIDs.Count = 0 Then
                 MyBreadcrumbPanel.Children.Clear()
             End If
-            _currentTagIDs.Add(cbp.SelectedTagID)
+            _currentTagIDs.Add(tagBrowsePanel.SelectedTagID)
 
-            Dim crumb = New SearchFilterBreadcrumb(MyBreadcrumbPanel.Children.Count, -1, cbp.SelectedTagID) With {.Margin = New Thickness(0, 0, 0, 4)}
+            Dim crumb = New SearchFilterBreadcrumb(MyBreadcrumbPanel.Children.Count, -1, tagBrowsePanel.SelectedTagID) With {.Margin = New Thickness(0, 0, 0, 4)}
             MyBreadcrumbPanel.Children.Add(crumb)
 
             UpdateAreUnsavedChanges()

@@ -84,15 +84,15 @@ Partial Public Class RecipePrintPanel
         End If
         StyleComboBox.Items.Clear()
         Dim newItem As ComboBoxItem = Nothing
-        For Each style1 As QuabeLix.Database.Settings.Style In (From s1 As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values Order By s1.Name)
+        For Each availableStyle As QuabeLix.Database.Settings.Style In (From s As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values Order By s.Name)
             newItem = New ComboBoxItem
-            newItem.Content = style1.Name
-            newItem.Tag = style1.StyleID
+            newItem.Content = availableStyle.Name
+            newItem.Tag = availableStyle.StyleID
             StyleComboBox.Items.Add(newItem)
-            If style1.StyleID = selectedStyleID Then
+            If availableStyle.StyleID = selectedStyleID Then
                 selectedItem = newItem
             End If
-            If selectedItem Is Nothing AndAlso style1.StyleID = UserSetting.UserSettings.Item("SelectedStyleID").IntegerValue Then
+            If selectedItem Is Nothing AndAlso availableStyle.StyleID = UserSetting.UserSettings.Item("SelectedStyleID").IntegerValue Then
                 selectedItem = newItem
             End If
         Next
@@ -115,15 +115,15 @@ Partial Public Class RecipePrintPanel
         ColorSchemeComboBox.Items.Clear()
         Dim selectedItem As ComboBoxItem = Nothing
         Dim newItem As ComboBoxItem = Nothing
-        For Each colorScheme1 As ColorScheme In (From cs1 As ColorScheme In ColorScheme.ColorSchemes.Values Order By cs1.Name)
+        For Each availableScheme As ColorScheme In (From cs As ColorScheme In ColorScheme.ColorSchemes.Values Order By cs.Name)
             newItem = New ComboBoxItem
-            newItem.Content = colorScheme1.Name
-            newItem.Tag = colorScheme1.ColorSchemeID
+            newItem.Content = availableScheme.Name
+            newItem.Tag = availableScheme.ColorSchemeID
             ColorSchemeComboBox.Items.Add(newItem)
-            If colorScheme1.ColorSchemeID = selectedColorSchemeID Then
+            If availableScheme.ColorSchemeID = selectedColorSchemeID Then
                 selectedItem = newItem
             End If
-            If selectedItem Is Nothing AndAlso colorScheme1.ColorSchemeID = UserSetting.UserSettings.Item("SelectedColorSchemeID").IntegerValue Then
+            If selectedItem Is Nothing AndAlso availableScheme.ColorSchemeID = UserSetting.UserSettings.Item("SelectedColorSchemeID").IntegerValue Then
                 selectedItem = newItem
             End If
         Next
@@ -493,10 +493,10 @@ Partial Public Class RecipePrintPanel
 
         dlg.PageRange = New PageRange(CType(dlg.MinPage, Integer), CType(dlg.MaxPage, Integer))
         dlg.UserPageRangeEnabled = True
-        Dim DialogResult As Boolean? = dlg.ShowDialog
+        Dim printConfirmed As Boolean? = dlg.ShowDialog
         ' ShowDialog returns a nullable Boolean. Nothing And True is Nothing, which If treats as
         ' false, so only an explicit True prints.
-        If DialogResult And True Then
+        If printConfirmed And True Then
             If dlg.PageRangeSelection = PageRangeSelection.AllPages Then
                 dlg.PrintDocument(_fds.DocumentPaginator, _description)
             ElseIf dlg.PageRangeSelection = PageRangeSelection.UserPages Then
@@ -506,7 +506,7 @@ Partial Public Class RecipePrintPanel
             End If
         End If
         ' After a confirmed print, the panel closes through the same path as Cancel.
-        If DialogResult And True Then
+        If printConfirmed And True Then
             Me.Cancel_Click()
         End If
 

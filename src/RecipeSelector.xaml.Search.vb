@@ -47,19 +47,19 @@ Partial Public Class RecipeSelector
     Private Sub SearchPopup_Closed()
         SearchCloseButton_Click()
     End Sub
-    Private Sub MySearchFilterPopup_SearchOnField(sf As String)
+    Private Sub MySearchFilterPopup_SearchOnField(fieldText As String)
 
         SearchCloseButton_Click()
 
         ' add the text to the filter text box
-        AddFilterTextBox.Text = sf
+        AddFilterTextBox.Text = fieldText
 
         ' A trailing ": " marks a field prefix awaiting a value. The caret goes to the end so
         ' the user can type it.
-        If sf.EndsWith(": ") Then
+        If fieldText.EndsWith(": ") Then
             ' leave popup open
             AddFilterTextBox.Focus()
-            AddFilterTextBox.CaretIndex = sf.Length
+            AddFilterTextBox.CaretIndex = fieldText.Length
         Else
 
             ' add text immediately
@@ -196,23 +196,23 @@ Partial Public Class RecipeSelector
 
         ' if still null
         ' check the string for not or no at the beginning and copy and parse the rest of the string
-        Dim test = t.ToLower
-        Dim string1 = t
+        Dim lowerText = t.ToLower
+        Dim searchText = t
         Dim exclude = False
-        If test.StartsWith("not ") Then
+        If lowerText.StartsWith("not ") Then
             exclude = True
-            test = test.Substring(4).Trim
-            ' string1 keeps the original casing for the full-text search, while test is
+            lowerText = lowerText.Substring(4).Trim
+            ' searchText keeps the original casing for the full-text search, while lowerText is
             ' lowercased for keyword matching. "not " removes 4 characters and "no " removes
             ' 3.
-            string1 = t.Substring(4).Trim
-        ElseIf test.StartsWith("no ") Then
+            searchText = t.Substring(4).Trim
+        ElseIf lowerText.StartsWith("no ") Then
             exclude = True
-            test = test.Substring(3).Trim
-            string1 = t.Substring(3).Trim
+            lowerText = lowerText.Substring(3).Trim
+            searchText = t.Substring(3).Trim
         End If
 
-        Select Case test
+        Select Case lowerText
             Case "trysoon", "try soon"
                 filter = New TrySoonFilter
             Case "prepared", "checked", "checkmark"
@@ -225,17 +225,17 @@ Partial Public Class RecipeSelector
                 ' if the filter still hasn't been set, then check to see if the string contains a tag or category
                 Dim filters As New List(Of RecipeFilter)
                 Dim c As Integer
-                If Lexicon.Category.Lookup.TryGetValue(test, c) Then
+                If Lexicon.Category.Lookup.TryGetValue(lowerText, c) Then
                     If Lexicon.Category.Categories(c).IsSelectable Then
                         filters.Add(New CategoryFilter(c))
                     End If
                 End If
                 Dim tagID As Integer
-                If Library.Tag.Lookup.TryGetValue(test, tagID) Then
+                If Library.Tag.Lookup.TryGetValue(lowerText, tagID) Then
                     filters.Add(New TagFilter(tagID))
                 End If
                 If filters.Count = 0 Then
-                    filter = New FullTextFilter(string1)
+                    filter = New FullTextFilter(searchText)
                 ElseIf filters.Count = 1 Then
                     filter = filters(0)
                 ElseIf filters.Count > 1 Then
@@ -258,8 +258,8 @@ Partial Public Class RecipeSelector
 
         ' remove breadcrumb and adjust index
         For index = sfb.Index + 1 To BreadcrumbPanel.Children.Count - 1
-            Dim sfb1 = CType(BreadcrumbPanel.Children(index), SearchFilterBreadcrumb)
-            sfb1.Index -= 1
+            Dim laterBreadcrumb = CType(BreadcrumbPanel.Children(index), SearchFilterBreadcrumb)
+            laterBreadcrumb.Index -= 1
         Next
         BreadcrumbPanel.Children.RemoveAt(sfb.Index)
 
@@ -267,19 +267,19 @@ Partial Public Class RecipeSelector
         If BreadcrumbPanel.Children.Count = 0 Then BreadcrumbScrollViewer.Visibility = Windows.Visibility.Collapsed
 
     End Sub
-    Private Sub AddSearchFilterAndRefilter(sf As RecipeFilter)
+    Private Sub AddSearchFilterAndRefilter(filter As RecipeFilter)
 
         ' if the filter is already on the breadcrumbs, do nothing
         For Each x As SearchFilterBreadcrumb In BreadcrumbPanel.Children
             ' Duplicates are detected with the filter's Equals, so an equal filter adds no
             ' second breadcrumb.
-            If x.Filter.Equals(sf) Then
+            If x.Filter.Equals(filter) Then
                 Exit Sub
             End If
         Next
 
         ' add a breadcrumb
-        BreadcrumbPanel.Children.Add(New SearchFilterBreadcrumb(BreadcrumbPanel.Children.Count, sf) With {.Margin = New Thickness(0, 0, 6, 6)})
+        BreadcrumbPanel.Children.Add(New SearchFilterBreadcrumb(BreadcrumbPanel.Children.Count, filter) With {.Margin = New Thickness(0, 0, 6, 6)})
 
         ' show ScrollViewer when shows breadcrumbs
         BreadcrumbScrollViewer.Visibility = Windows.Visibility.Visible

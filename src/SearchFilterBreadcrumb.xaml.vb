@@ -17,10 +17,10 @@ Public Class SearchFilterBreadcrumb
     ''' <summary>
     ''' A Nothing filter leaves the text empty; Refresh must not be called in that case.
     ''' </summary>
-    Public Sub New(ByVal index As Integer, ByVal rsf As RecipeFilter)
+    Public Sub New(ByVal index As Integer, ByVal filter As RecipeFilter)
         InitializeComponent()
         Me.Index = index
-        Me.Filter = rsf
+        Me.Filter = filter
 
         ' Add any initialization after the InitializeComponent() call.
         If Me.Filter IsNot Nothing Then

@@ -2,7 +2,7 @@ Partial Public Class SplashScreen
 
     Private _initializer As Initializer
 
-    Public Sub New(ByVal i As Initializer)
+    Public Sub New(ByVal initializer As Initializer)
 
         ' This call is required by the designer.
         InitializeComponent()
@@ -10,7 +10,7 @@ Partial Public Class SplashScreen
         ' Add any initialization after the InitializeComponent() call.
         VersionTextBox.Text = "Version " & My.Application.Version
 
-        _initializer = i
+        _initializer = initializer
         ' Handlers attach before Loaded starts the initializer, so no report is missed.
         AddHandler _initializer.ProgressChanged, AddressOf Me.ProgressChanged
         AddHandler _initializer.Completed, AddressOf Me.Completed

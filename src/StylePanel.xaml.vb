@@ -193,25 +193,25 @@ Partial Public Class StylePanel
 	''' Style (3)".
 	''' </summary>
 	Private Sub NewButton_Click()
-		Dim carryOn As Boolean = False
+		Dim nameTaken As Boolean = False
 		For Each existingStyle As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values
 			If existingStyle.Name.Trim = "New Style" Then
-				carryOn = True
+				nameTaken = True
 				Exit For
 			End If
 		Next
 		Dim newStyleName As String
-		If carryOn Then
+		If nameTaken Then
 			Dim counter As Integer = 2
 			newStyleName = ""
 			' Every hit raises the counter and rescans all styles from the start, so the loop
 			' ends at the first unused number.
-			While carryOn
+			While nameTaken
 				newStyleName = "New Style (" & counter & ")"
-				carryOn = False
+				nameTaken = False
 				For Each existingStyle As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values
 					If existingStyle.Name.Trim = newStyleName Then
-						carryOn = True
+						nameTaken = True
 						counter += 1
 						Exit For
 					End If
@@ -224,10 +224,10 @@ Partial Public Class StylePanel
 		If UnsavedChanges() Then SaveChanges()
 
 		' New Style is cloned from the currently selected style (whether standard or user):
-		Dim lastListBoxItem As ListBoxItem = CType(StyleListBox.SelectedItem, ListBoxItem)
+		Dim selectedListBoxItem As ListBoxItem = CType(StyleListBox.SelectedItem, ListBoxItem)
 		' Requires a selected item in the list.
-		Dim lastStyle As QuabeLix.Database.Settings.Style = CType(lastListBoxItem.Tag, QuabeLix.Database.Settings.Style)
-		Dim newStyle As QuabeLix.Database.Settings.Style = lastStyle.Copy()
+		Dim selectedStyle As QuabeLix.Database.Settings.Style = CType(selectedListBoxItem.Tag, QuabeLix.Database.Settings.Style)
+		Dim newStyle As QuabeLix.Database.Settings.Style = selectedStyle.Copy()
 		newStyle.Name = newStyleName
 		newStyle.Insert()
 		_displayTicket.Style = newStyle.Copy()
@@ -284,11 +284,11 @@ Partial Public Class StylePanel
 	''' _selectedStyleID, so it must run while that ID still names the style being edited.
 	''' </summary>
 	Private Sub SaveChanges()
-		Dim comparisonStyle As QuabeLix.Database.Settings.Style = QuabeLix.Database.Settings.Style.Styles(_selectedStyleID)
-		comparisonStyle.CopyFrom(_displayTicket.Style)
-		comparisonStyle.Name = StyleNameTextBox.Text.Trim()
-		comparisonStyle.Update()
-		_displayTicket.Style.Name = comparisonStyle.Name
+		Dim storedStyle As QuabeLix.Database.Settings.Style = QuabeLix.Database.Settings.Style.Styles(_selectedStyleID)
+		storedStyle.CopyFrom(_displayTicket.Style)
+		storedStyle.Name = StyleNameTextBox.Text.Trim()
+		storedStyle.Update()
+		_displayTicket.Style.Name = storedStyle.Name
 		_unsavedChanges = False
 		ResetButton.IsEnabled = False
 	End Sub
@@ -323,17 +323,17 @@ Partial Public Class StylePanel
 		_forgoUpdate = True
 
 		' Populate style list box with System & User styles in the order they appear in their respective dictionaries:
-		Dim selectedListBoxItem2 As ListBoxItem = Nothing
+		Dim reselectedListBoxItem As ListBoxItem = Nothing
 		StyleListBox.Items.Clear()
-		For Each style2 As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values
+		For Each existingStyle As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values
 			Dim styleListBoxItem As New ListBoxItem()
-			styleListBoxItem.Content = style2.Name
-			styleListBoxItem.Tag = style2
+			styleListBoxItem.Content = existingStyle.Name
+			styleListBoxItem.Tag = existingStyle
 			StyleListBox.Items.Add(styleListBoxItem)
-			If style2.StyleID = _selectedStyleID Then selectedListBoxItem2 = styleListBoxItem
+			If existingStyle.StyleID = _selectedStyleID Then reselectedListBoxItem = styleListBoxItem
 		Next
-		If selectedListBoxItem2 IsNot Nothing Then
-			StyleListBox.SelectedItem = selectedListBoxItem2
+		If reselectedListBoxItem IsNot Nothing Then
+			StyleListBox.SelectedItem = reselectedListBoxItem
 		Else
 			StyleListBox.SelectedIndex = 0
 		End If
@@ -362,23 +362,23 @@ Partial Public Class StylePanel
 			_forgoUpdate = True
 
 			' Update the style name in the style list box:
-			Dim selectedListBoxItem3 As ListBoxItem = Nothing
+			Dim selectedListBoxItem As ListBoxItem = Nothing
 			StyleListBox.Items.Clear()
-			For Each style3 As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values
+			For Each existingStyle As QuabeLix.Database.Settings.Style In QuabeLix.Database.Settings.Style.Styles.Values
 				Dim styleListBoxItem As New ListBoxItem()
-				styleListBoxItem.Content = style3.Name
-				styleListBoxItem.Tag = style3
+				styleListBoxItem.Content = existingStyle.Name
+				styleListBoxItem.Tag = existingStyle
 				StyleListBox.Items.Add(styleListBoxItem)
-				If style3.StyleID = _selectedStyleID Then
-					selectedListBoxItem3 = styleListBoxItem
+				If existingStyle.StyleID = _selectedStyleID Then
+					selectedListBoxItem = styleListBoxItem
 					' The stored style keeps its old name until SaveChanges, so only the
 					' selected entry shows the edited name; sorting then places it by that
 					' name.
 					styleListBoxItem.Content = _displayTicket.Style.Name
 				End If
 			Next
-			If selectedListBoxItem3 IsNot Nothing Then
-				StyleListBox.SelectedItem = selectedListBoxItem3
+			If selectedListBoxItem IsNot Nothing Then
+				StyleListBox.SelectedItem = selectedListBoxItem
 			Else
 				StyleListBox.SelectedIndex = 0
 			End If

@@ -58,7 +58,7 @@ Public Class TagBrowsePanel
     ''' </summary>
     Public Sub ShowTags()
         _tagID = Me.TagID
-        Dim iTagListItems As New List(Of TagListItem)
+        Dim newTagListItems As New List(Of TagListItem)
         For Each tg As Tag In Database.Library.Tag.Tags.Values
             Dim t As New TagListItem
             With t
@@ -67,11 +67,11 @@ Public Class TagBrowsePanel
                 .IsActive = True
                 .Name = tg.Name
             End With
-            iTagListItems.Add(t)
+            newTagListItems.Add(t)
         Next
         _tagListItems.BeginEdit()
         _tagListItems.Clear()
-        _tagListItems.AddRange(iTagListItems)
+        _tagListItems.AddRange(newTagListItems)
         ' Sorts by Name in ascending order, the same property the list box shows through
         ' DisplayMemberPath.
         _tagListItems.Sort(Function(t) t.Name, System.ComponentModel.ListSortDirection.Ascending)
@@ -173,8 +173,8 @@ Public Class TagBrowsePanel
     ''' UserControl.Resources.
     ''' </summary>
     Public Sub SlideOut()
-        Dim SlideOut As Storyboard = Me.FindResource("SlideOut")
-        SlideOut.Begin()
+        Dim storyBoard As Storyboard = Me.FindResource("SlideOut")
+        storyBoard.Begin()
     End Sub
 
 

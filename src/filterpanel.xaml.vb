@@ -49,15 +49,15 @@ Public Class FilterPanel
             Me.AddChildCategories(0, recipeIDs, flis)
             ' Set once any user tag's recipe set overlaps recipeIDs; the loop stops at the first
             ' hit.
-            Dim hasCookbookRecipes = False
+            Dim hasTagRecipes = False
             For Each kvp In Recipe.TagRecipes
                 If recipeIDs.Overlaps(kvp.Value) Then
-                    hasCookbookRecipes = True
+                    hasTagRecipes = True
                     Exit For
                 End If
             Next
             ' This header has children only when Recipe.TagRecipes is not empty.
-            flis.Add(New FilterListItem(FilterListItem.FilterListItemType.TagHeader, "user category", Recipe.TagRecipes.Count > 0, hasCookbookRecipes, True, Nothing, Nothing))
+            flis.Add(New FilterListItem(FilterListItem.FilterListItemType.TagHeader, "user category", Recipe.TagRecipes.Count > 0, hasTagRecipes, True, Nothing, Nothing))
             flis.Add(New FilterListItem(FilterListItem.FilterListItemType.RecipeDetailsHeader, "recipe details", True, True, True, Nothing, Nothing))
             Me.AddRange(flis)
             ' Root entries carry no filter, so the bottom area with the filter text and
@@ -111,8 +111,8 @@ Public Class FilterPanel
 
                     ' Matches recipes that are in a category or carry a user tag. Its children
                     ' narrow this to one top-level category or to user categories.
-                    Dim filter1 = New OrFilter("is categorized", New IsCategorizedFilter, New IsTaggedFilter)
-                    flis.Add(New FilterListItem(FilterListItem.FilterListItemType.IsCategorized, "is categorized", True, recipeIDs.Overlaps(filter1.GetRecipeIDs), True, Nothing, filter1))
+                    Dim isCategorizedFilter = New OrFilter("is categorized", New IsCategorizedFilter, New IsTaggedFilter)
+                    flis.Add(New FilterListItem(FilterListItem.FilterListItemType.IsCategorized, "is categorized", True, recipeIDs.Overlaps(isCategorizedFilter.GetRecipeIDs), True, Nothing, isCategorizedFilter))
                     flis.Add(New FilterListItem(FilterListItem.FilterListItemType.TrySoon, "try soon", False, recipeIDs.Overlaps(Recipe.TrySoonIDs), True, Nothing, New TrySoonFilter))
                     flis.Add(New FilterListItem(FilterListItem.FilterListItemType.Prepared, "prepared", False, recipeIDs.Overlaps(Recipe.PreparedIDs), True, Nothing, New PreparedFilter))
                     flis.Add(New FilterListItem(FilterListItem.FilterListItemType.Favorite, "favorite", False, recipeIDs.Overlaps(Recipe.FavoriteIDs), True, Nothing, New FavoriteFilter))
@@ -248,8 +248,8 @@ Public Class FilterPanel
                         flis.Add(New FilterListItem(FilterListItem.FilterListItemType.IsCategorizedBy, "by " & Category.Categories(categoryID).Name, False, recipeIDs.Overlaps(filter.GetRecipeIDs), True, Nothing, filter))
                     Next
 
-                    Dim filter1 = New IsTaggedFilter
-                    flis.Add(New FilterListItem(FilterListItem.FilterListItemType.IsCategorizedBy, "by user category", False, recipeIDs.Overlaps(filter1.GetRecipeIDs), True, Nothing, filter1))
+                    Dim isTaggedFilter = New IsTaggedFilter
+                    flis.Add(New FilterListItem(FilterListItem.FilterListItemType.IsCategorizedBy, "by user category", False, recipeIDs.Overlaps(isTaggedFilter.GetRecipeIDs), True, Nothing, isTaggedFilter))
 
                     Me.AddRange(flis)
                 Case FilterListItem.FilterListItemType.IsCategorizedBy
