@@ -65,7 +65,7 @@ Public Class AboutDialog
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        VersionTextBox.Text = "Version " & My.Application.Version
+        VersionTextBlock.Text = "Version " & My.Application.Version
     End Sub
 
     Private Sub WebsiteButton_Click()

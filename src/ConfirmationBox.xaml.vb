@@ -65,7 +65,7 @@ Partial Public Class ConfirmationBox
 
         ' Add any initialization after the InitializeComponent() call.
         Me.Title = title
-        MessageTextBox.Text = message
+        MessageTextBlock.Text = message
         OKButton.Content = affirmativeCaption
         ' Converts the GDI warning icon through its handle. Int32Rect.Empty takes the whole icon.
         WarningImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(SystemIcons.Warning.Handle, System.Windows.Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions)

@@ -64,8 +64,8 @@ Partial Public Class ErrorBox
 
         ' Int32Rect.Empty takes the whole of the system error icon.
         Me.ErrorImage.Source = System.Windows.Interop.Imaging.CreateBitmapSourceFromHIcon(System.Drawing.SystemIcons.[Error].Handle, Int32Rect.Empty, BitmapSizeOptions.FromEmptyOptions())
-        Me.MessageTextBox.Text = message
-        Me.DetailsTextBox.Text = details
+        Me.MessageTextBlock.Text = message
+        Me.DetailsTextBlock.Text = details
         ' Add any initialization after the InitializeComponent() call.
 
     End Sub

@@ -42,20 +42,20 @@ Partial Public Class RecipeDisplayPanel
     ''' <param name="target">The window that is hosting this control</param>
     Public Sub Initialize(ByVal target As Window)
         ' Both context menus need the target, because either viewer may be the one showing.
-        Menu1_New.CommandTarget = target
-        Menu1_Edit.CommandTarget = target
-        Menu1_Delete.CommandTarget = target
-        Menu1_Print.CommandTarget = target
-        Menu1_TrySoon.CommandTarget = target
-        Menu1_Prepared.CommandTarget = target
-        Menu1_Favorite.CommandTarget = target
-        Menu2_New.CommandTarget = target
-        Menu2_Edit.CommandTarget = target
-        Menu2_Delete.CommandTarget = target
-        Menu2_Print.CommandTarget = target
-        Menu2_TrySoon.CommandTarget = target
-        Menu2_Prepared.CommandTarget = target
-        Menu2_Favorite.CommandTarget = target
+        PageMenu_New.CommandTarget = target
+        PageMenu_Edit.CommandTarget = target
+        PageMenu_Delete.CommandTarget = target
+        PageMenu_Print.CommandTarget = target
+        PageMenu_TrySoon.CommandTarget = target
+        PageMenu_Prepared.CommandTarget = target
+        PageMenu_Favorite.CommandTarget = target
+        ScrollMenu_New.CommandTarget = target
+        ScrollMenu_Edit.CommandTarget = target
+        ScrollMenu_Delete.CommandTarget = target
+        ScrollMenu_Print.CommandTarget = target
+        ScrollMenu_TrySoon.CommandTarget = target
+        ScrollMenu_Prepared.CommandTarget = target
+        ScrollMenu_Favorite.CommandTarget = target
     End Sub
 
     ''' <summary>
@@ -179,13 +179,13 @@ Partial Public Class RecipeDisplayPanel
         ' PageView_Click; the flag makes those nested calls return at once.
         If _ignore Then Exit Sub
         _ignore = True
-        Menu1_View_ScrollView.IsChecked = True
-        Menu2_View_ScrollView.IsChecked = True
+        PageMenu_View_ScrollView.IsChecked = True
+        ScrollMenu_View_ScrollView.IsChecked = True
         ' Assumes the application's main window is a MainWindow; the cast fails for any other
         ' window.
         CType(My.Application.MainWindow, MainWindow).Menu_View_ScrollView.IsChecked = True
-        Menu1_View_PageView.IsChecked = False
-        Menu2_View_PageView.IsChecked = False
+        PageMenu_View_PageView.IsChecked = False
+        ScrollMenu_View_PageView.IsChecked = False
         CType(My.Application.MainWindow, MainWindow).Menu_View_PageView.IsChecked = False
 
         Dim doc As FlowDocument = CType(MyFlowDocumentPageViewer.Document, FlowDocument)
@@ -213,11 +213,11 @@ Partial Public Class RecipeDisplayPanel
 
         If _ignore Then Exit Sub
         _ignore = True
-        Menu1_View_PageView.IsChecked = True
-        Menu2_View_PageView.IsChecked = True
+        PageMenu_View_PageView.IsChecked = True
+        ScrollMenu_View_PageView.IsChecked = True
         CType(My.Application.MainWindow, MainWindow).Menu_View_PageView.IsChecked = True
-        Menu1_View_ScrollView.IsChecked = False
-        Menu2_View_ScrollView.IsChecked = False
+        PageMenu_View_ScrollView.IsChecked = False
+        ScrollMenu_View_ScrollView.IsChecked = False
         CType(My.Application.MainWindow, MainWindow).Menu_View_ScrollView.IsChecked = False
 
         Dim doc As FlowDocument = MyFlowDocumentScrollViewer.Document
@@ -250,20 +250,20 @@ Partial Public Class RecipeDisplayPanel
     ''' </summary>
     Public Sub RefreshTrySoon(ByVal v As Boolean)
         TrySoonButton.IsChecked = v
-        Menu1_TrySoon.IsChecked = v
-        Menu2_TrySoon.IsChecked = v
+        PageMenu_TrySoon.IsChecked = v
+        ScrollMenu_TrySoon.IsChecked = v
         CType(My.Application.MainWindow, MainWindow).Menu_Recipe_TrySoon.IsChecked = v
     End Sub
     Public Sub RefreshPrepared(ByVal v As Boolean)
         PreparedButton.IsChecked = v
-        Menu1_Prepared.IsChecked = v
-        Menu2_Prepared.IsChecked = v
+        PageMenu_Prepared.IsChecked = v
+        ScrollMenu_Prepared.IsChecked = v
         CType(My.Application.MainWindow, MainWindow).Menu_Recipe_Prepared.IsChecked = v
     End Sub
     Public Sub RefreshFavorite(ByVal v As Boolean)
         FavoriteButton.IsChecked = v
-        Menu1_Favorite.IsChecked = v
-        Menu2_Favorite.IsChecked = v
+        PageMenu_Favorite.IsChecked = v
+        ScrollMenu_Favorite.IsChecked = v
         CType(My.Application.MainWindow, MainWindow).Menu_Recipe_Favorite.IsChecked = v
     End Sub
 

@@ -8,7 +8,7 @@ Partial Public Class SplashScreen
         InitializeComponent()
 
         ' Add any initialization after the InitializeComponent() call.
-        VersionTextBox.Text = "Version " & My.Application.Version
+        VersionTextBlock.Text = "Version " & My.Application.Version
 
         _initializer = initializer
         ' Handlers attach before Loaded starts the initializer, so no report is missed.
