@@ -53,8 +53,7 @@ Public Class AddTagsEditCommand
 
     Public Sub Unexecute() Implements IEditCommand.Unexecute
         For i = 0 To TagIDs.Count - 1
-            Dim oldTag = Tag.Tags.Item(TagIDs(i))
-            oldTag.Delete()
+            Tag.Tags(TagIDs(i)).Delete()
         Next
     End Sub
 

@@ -273,8 +273,7 @@ Partial Public Class Application
     Friend ReadOnly Property Info() As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
         Get
             ' Builds a new AssemblyInfo on every access.
-            Dim ai As Microsoft.VisualBasic.ApplicationServices.AssemblyInfo = New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo([Assembly].GetExecutingAssembly())
-            Return ai
+            Return New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo([Assembly].GetExecutingAssembly())
         End Get
     End Property
 End Class

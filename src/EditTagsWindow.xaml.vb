@@ -131,8 +131,7 @@ Public Class EditTagsWindow
       If tag.Name.ToLower = name.ToLower Then Return False
     Next
 
-    Dim newTag As New EditTagItem(0, name, 0)
-    _tags.Add(newTag)
+    _tags.Add(New EditTagItem(0, name, 0))
     _tags.Sort(Function(t) t.Name, ListSortDirection.Ascending)
     Return True
   End Function
@@ -148,7 +147,7 @@ Public Class EditTagsWindow
       If Not (tag.Equals(otherTag)) Then existingNames.Add(otherTag.Name.ToLower)
     Next
 
-    Dim renameTagDialog As New RenameTagDialog(DirectCast(TagListBox.SelectedItem, EditTagItem).Name, existingNames)
+    Dim renameTagDialog As New RenameTagDialog(tag.Name, existingNames)
     renameTagDialog.Owner = Me
     If renameTagDialog.ShowDialog() Then
       tag.Name = renameTagDialog.NewName

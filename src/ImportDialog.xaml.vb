@@ -77,8 +77,6 @@ Partial Public Class ImportDialog
     ''' <param name="e">Event arguments</param>
     Private Sub DoWork(ByVal sender As Object, ByVal e As DoWorkEventArgs)
 
-        Dim bw As BackgroundWorker = DirectCast(sender, BackgroundWorker)
-
         ' Begin a transaction
 
         LibraryDatabase.BeginTransaction()

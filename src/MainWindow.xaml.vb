@@ -185,14 +185,12 @@ Partial Public Class MainWindow
                     ' only recorded so that the import can be undone.
                     Dim commands = New List(Of IEditCommand)
                     For Each recipeID In dialog.ImportedRecipeIDs
-                        Dim newCommand = New Cookbook.AddRecipeEditCommand(recipeID)
-                        commands.Add(newCommand)
+                        commands.Add(New Cookbook.AddRecipeEditCommand(recipeID))
                     Next
 
                     Dim newTags = New List(Of Library.Tag)
                     For Each tagID In dialog.ImportedTagIDs
-                        Dim importedTag = Library.Tag.Tags(tagID)
-                        newTags.Add(importedTag)
+                        newTags.Add(Library.Tag.Tags(tagID))
                     Next
                     ' The tag command is always added, even when the import brought no new
                     ' tags and the list is empty.
@@ -293,7 +291,7 @@ Partial Public Class MainWindow
         With dialog
             .Owner = Me
         End With
-        Dim result = dialog.ShowDialog()
+        dialog.ShowDialog()
     End Sub
 
 #Region "Command Handlers"
@@ -323,8 +321,7 @@ Partial Public Class MainWindow
 
     Private Sub AddRecipe()
         Dim newRecipe = New Recipe With {.Name = "New Recipe"}
-        Dim tempWrapper = newRecipe
-        Dim dialog = New RecipeEditDialog(tempWrapper) With {.Owner = Me,
+        Dim dialog = New RecipeEditDialog(newRecipe) With {.Owner = Me,
             .Height = UserSetting.UserSettings("RecipeEditDialogHeight").DoubleValue,
             .Width = UserSetting.UserSettings("RecipeEditDialogWidth").DoubleValue}
         With dialog

@@ -46,9 +46,8 @@ Public Class MergeAndDeleteTagsEditCommand
         ' tag with its original ID and name.
         For i = 0 To tagsToDelete.Count - 1
             Dim tagID = tagsToDelete(i)
-            Dim deletedTag = Tag.Tags(tagID)
             DeletedTagIDs.Add(tagID)
-            DeletedNames.Add(deletedTag.Name)
+            DeletedNames.Add(Tag.Tags(tagID).Name)
         Next
     End Sub
 
@@ -68,8 +67,7 @@ Public Class MergeAndDeleteTagsEditCommand
         Next
 
         For Each tagID In DeletedTagIDs
-            Dim deletedTag = Tag.Tags(tagID)
-            deletedTag.Delete()
+            Tag.Tags(tagID).Delete()
         Next
     End Sub
 

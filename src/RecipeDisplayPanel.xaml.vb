@@ -110,9 +110,6 @@ Partial Public Class RecipeDisplayPanel
             displayColorScheme = ColorScheme.ColorSchemes(UserSetting.UserSettings("SelectedColorSchemeID").IntegerValue)
         End If
 
-        ' Add the heading thickness to the spacing because of the way the document is displayed
-        Dim t As New Thickness(0, displayStyle.CategorySpacing, 0, 0)
-
         ' Create the Recipe Display
         Dim rd As New RecipeDisplay(dt)
         rd.Recipe = r

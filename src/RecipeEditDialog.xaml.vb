@@ -230,8 +230,7 @@ Public Class RecipeEditDialog
 
             ' If no categories were added (probably because there are no categories in the library),
             ' tell the user how to add categories
-            Dim numCats As Integer = _currentCategoryIDs.Count + _currentTagIDs.Count
-            If numCats = 0 Then AddNoCategoriesMessage()
+            If _currentCategoryIDs.Count + _currentTagIDs.Count = 0 Then AddNoCategoriesMessage()
 
             ' Add Photos
 
@@ -429,8 +428,7 @@ Public Class RecipeEditDialog
 
     Private Sub UpdateTotalTime()
         ' A missing time counts as 0, so 15, none and 30 give a total of 45.
-        Dim totalTime As Integer = (If(PreparationTimeBox.Value, 0) + If(CookingTimeBox.Value, 0)) + If(InactiveTimeBox.Value, 0)
-        TotalTimeBox.Value = totalTime
+        TotalTimeBox.Value = (If(PreparationTimeBox.Value, 0) + If(CookingTimeBox.Value, 0)) + If(InactiveTimeBox.Value, 0)
     End Sub
 
     ''' <summary>
@@ -623,7 +621,7 @@ Public Class RecipeEditDialog
                 ' folder. Each file fails on its own, and the rest of the loop still runs.
                 photoImage = New Image With {.Source = GetScaledPhoto(s)}
                 System.IO.File.Copy(s, destFilename)
-                With DirectCast(photoImage, Image)
+                With photoImage
                     .Tag = New RecipePhoto With {.Filename = filename,
                                                  .RecipeID = _recipe.RecipeID,
                                                  .SortOrder = GetNextPhotoSortOrder()}
@@ -730,7 +728,6 @@ Public Class RecipeEditDialog
         enc.Frames.Add(BitmapFrame.Create(bs))
 
         ' Place the memory stream in a bitmap image and then close the memory stream
-        Dim ss As ImageSource
         Dim bi = New BitmapImage()
         Using ms = New MemoryStream()
             enc.Save(ms)
@@ -743,10 +740,9 @@ Public Class RecipeEditDialog
             bi.StreamSource = New MemoryStream(ms.ToArray())
             bi.EndInit()
             ms.Close()
-            ss = bi
         End Using
 
-        Return ss
+        Return bi
     End Function 'GetScaledPhotoAndSave
 
     Private Function GetScaledPhoto(ByVal filename As String) As ImageSource
@@ -957,13 +953,12 @@ Public Class RecipeEditDialog
         ' Every word that parses as a whole number overwrites the value, so the last number
         ' wins: "Makes 4-6 servings" gives 6.
         Dim words = s.Split(New Char() {" "c, "-"c, "."c})
-        Dim temp As Integer
+        Dim servings As Integer
         For Each w In words
-            Dim succeeded = Integer.TryParse(w, temp)
-            If succeeded Then
+            If Integer.TryParse(w, servings) Then
                 ts.ApplyPropertyValue(TextElement.ForegroundProperty, fg)
                 ts.ApplyPropertyValue(TextElement.BackgroundProperty, bg)
-                wnb.Value = temp
+                wnb.Value = servings
             End If
         Next
     End Sub
@@ -973,8 +968,7 @@ Public Class RecipeEditDialog
         Dim ts = CaptureBox.Selection
         Dim s = GetCaptureText(ts.Text, True)
         ' The field is set and the selection colored only when the text parses as a time.
-        Dim success = Time.TryParseTime(s, t)
-        If success = True Then
+        If Time.TryParseTime(s, t) Then
             ts.ApplyPropertyValue(TextElement.ForegroundProperty, fg)
             ts.ApplyPropertyValue(TextElement.BackgroundProperty, bg)
             tb.Value = t

@@ -295,7 +295,7 @@ Partial Public Class RecipePrintPanel
                 Next
             End If
             'Set the zoom.
-            If uxDocumentViewer.ActualWidth > (selectedSize.Width / 25400 * 96) AndAlso (uxDocumentViewer.ActualHeight) - 35 > (selectedSize.Height / 25400 * 96) Then
+            If uxDocumentViewer.ActualWidth > selectedSize.PixelWidth AndAlso (uxDocumentViewer.ActualHeight) - 35 > selectedSize.PixelHeight Then
                 uxDocumentViewer.Zoom = 100
             Else
                 uxDocumentViewer.FitToMaxPagesAcross(1)
@@ -448,15 +448,13 @@ Partial Public Class RecipePrintPanel
         dlg.PrintTicket.PageOrientation = _displayTicket.PageOrientation
         If PageMediaSizeComboBox.SelectedItem IsNot Nothing Then
             Dim size As MediaSize = DirectCast(DirectCast(PageMediaSizeComboBox.SelectedItem, ComboBoxItem).Tag, MediaSize)
-            Dim ticketStream As System.IO.Stream
             Try
 
                 ' The printer's media size is carried by editing the ticket XML. Every
                 ' PageMediaSize option in the dialog's ticket is renamed and resized to the chosen
                 ' size.
-                ticketStream = dlg.PrintTicket.GetXmlStream
                 Dim xmlDocument As New XmlDocument
-                xmlDocument.Load(ticketStream)
+                xmlDocument.Load(dlg.PrintTicket.GetXmlStream)
                 Dim nsmgr As New XmlNamespaceManager(xmlDocument.NameTable)
                 nsmgr.AddNamespace(xmlDocument.DocumentElement.Prefix, xmlDocument.DocumentElement.NamespaceURI)
                 Dim itemNodeList As XmlNodeList

@@ -84,8 +84,7 @@ Public Class RecipeSelector
         End Get
         Set(value As Integer)
             MyListBox.SelectedIndex = value
-            Dim ri = CType(MyListBox.SelectedItem, RecipeItem)
-            Dim selectedID = ri.RecipeID
+            Dim selectedID = CType(MyListBox.SelectedItem, RecipeItem).RecipeID
             If _selectedRecipeID <> selectedID Then
                 _selectedRecipeID = selectedID
                 RaiseEvent SelectedRecipeIDChanged()

@@ -35,8 +35,7 @@ Public Class RefreshMealPlannerEditCommand
     End Sub
 
     Private Sub Refresh()
-        Dim appWindow As MainWindow = DirectCast(My.Application.MainWindow, MainWindow)
-        appWindow.MyMealPlannerPanel.Refresh()
+        DirectCast(My.Application.MainWindow, MainWindow).MyMealPlannerPanel.Refresh()
     End Sub
 
 End Class

@@ -95,9 +95,7 @@ Public Class SearchFilterBreadcrumb
     End Event
 
     Private Sub RaiseRemoveEvent()
-        Dim newRemoveEventArgs As RoutedEventArgs
-        newRemoveEventArgs = New RoutedEventArgs(SearchFilterBreadcrumb.RemoveEvent)
-        Me.RaiseEvent(newRemoveEventArgs)
+        Me.RaiseEvent(New RoutedEventArgs(SearchFilterBreadcrumb.RemoveEvent))
     End Sub
 
     ''' <summary>
