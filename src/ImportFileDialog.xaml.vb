@@ -14,7 +14,7 @@ Public Class ImportFileDialog
     Public ImportedTagIDs As HashSet(Of Integer)
 #End Region
 
-#Region "SinkListener"
+#Region "Command Handlers"
     Private Sub ShowHelp()
     End Sub
 #End Region

@@ -1,14 +1,14 @@
 Public Class MediaSize
-    ''' <summary>Название.</summary>
+    ''' <summary>The name of the size in the print ticket.</summary>
     Public Name As String
-    ''' <summary>Название.</summary>
+    ''' <summary>The name shown in the paper size list.</summary>
     Public DisplayName As String
-    ''' <summary>Ширина в хундерменах.</summary>
+    ''' <summary>Width in micrometres.</summary>
     Public Width As Integer
-    ''' <summary>Высота в хундерменах.</summary>
+    ''' <summary>Height in micrometres.</summary>
     Public Height As Integer
 
-    ''' <summary>Ширина в пикселах.</summary>
+    ''' <summary>Width in pixels.</summary>
     Public ReadOnly Property PixelWidth As Double
         Get
             ' VB "/" divides as Double, so nothing truncates; 25400 units make one inch at 96
@@ -16,7 +16,7 @@ Public Class MediaSize
             Return Width / 25400 * 96
         End Get
     End Property
-    ''' <summary>Высота в пикселах.</summary>
+    ''' <summary>Height in pixels.</summary>
     Public ReadOnly Property PixelHeight As Double
         Get
             ' Uses the same scale as the width, so both sides stay in proportion.

@@ -3,7 +3,7 @@ Imports QuabeLix.Database.Library
 Imports QuabeLix.Utilities
 
 ''' --------------------------------------------------------------------------------
-''' <summary> Edit command to execute a recipe save for a FullRecipeEditView but 
+''' <summary> Edit command to execute a recipe save for the recipe edit dialog but
 ''' with a refresh of the recipe selector and display panels on the main window. </summary>
 ''' --------------------------------------------------------------------------------
 Public Class RefreshRecipeEditCommand
