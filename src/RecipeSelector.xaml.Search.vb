@@ -28,7 +28,7 @@ Partial Public Class RecipeSelector
         MySearchFilterPopup.Initialize(_currentRecipeIDs)
         ' Example: a 180-wide search border still gives a 231-wide column; a 300-wide one
         ' gives 300.
-        MySearchFilterPopup.Column0.Width = New GridLength(Math.Max(SearchBorder.ActualWidth, 231))
+        MySearchFilterPopup.MainFilterColumn.Width = New GridLength(Math.Max(SearchBorder.ActualWidth, 231))
         SearchPopup.IsOpen = True
 
     End Sub
