@@ -57,7 +57,6 @@ Public Class TagBrowsePanel
     ''' then clears and refills the bound collection between BeginEdit and EndEdit.
     ''' </summary>
     Public Sub ShowTags()
-        _tagID = Me.TagID
         Dim newTagListItems As New List(Of TagListItem)
         For Each tg As Tag In Database.Library.Tag.Tags.Values
             Dim t As New TagListItem
